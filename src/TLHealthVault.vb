@@ -584,4 +584,24 @@ Partial Module TLHealthVault
         Return rtnBool
     End Function
 
+    ''' <summary>
+    ''' Reads the user's stored person, record and app ids (Users columns HVPersonID, HVRecordID,
+    ''' HVAppID) into ghvLastPerson, ghvLastRecord and ghvLastApp. False when the user has none.
+    ''' </summary>
+    Public Function GetUserHealthVaultInfo(ByVal theUserID As Long) As Boolean
+        Using conn = TLDatabase.NewConnection(TLDatabase.gdDatabaseFilename)
+            conn.Open()
+            Dim cmd = TLDatabase.NewCommand("SELECT HVPersonID, HVRecordID, HVAppID FROM Users WHERE UserID=@id", conn)
+            cmd.Parameters.AddWithValue("@id", theUserID)
+            Using reader = cmd.ExecuteReader()
+                If Not reader.Read() Then Return False
+                If IsDBNull(reader("HVPersonID")) OrElse IsDBNull(reader("HVRecordID")) OrElse IsDBNull(reader("HVAppID")) Then Return False
+                ghvLastPerson = New Guid(reader("HVPersonID").ToString)
+                ghvLastRecord = New Guid(reader("HVRecordID").ToString)
+                ghvLastApp = New Guid(reader("HVAppID").ToString)
+            End Using
+        End Using
+        Return True
+    End Function
+
 End Module

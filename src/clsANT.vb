@@ -377,13 +377,14 @@ Public Class clsANT
     ''' The ANTCallBack delegate handed to the driver here, and in ANT_AssignChannelEventFunction,
     ''' must stay referenced from managed code for as long as the driver can call it. Otherwise the
     ''' garbage collector may collect it while the driver still holds the pointer. Buffer addresses
-    ''' are passed as Integer, which can hold a native address only in a 32-bit process.
+    ''' are passed as IntPtr, which holds a native address in a 32-bit or a 64-bit process; the
+    ''' buffer must stay pinned while the driver can write to it.
     ''' </summary>
     <DllImport("ANT_DLL.dll", EntryPoint:="ANT_AssignResponseFunction", CallingConvention:=CallingConvention.Cdecl)> _
-    Public Shared Sub ANT_AssignResponseFunction(ByVal pfResponse As ANTCallBack, ByVal pucResponseBuffer As Integer)
+    Public Shared Sub ANT_AssignResponseFunction(ByVal pfResponse As ANTCallBack, ByVal pucResponseBuffer As IntPtr)
     End Sub
     <DllImport("ANT_DLL.dll", EntryPoint:="ANT_AssignChannelEventFunction", CallingConvention:=CallingConvention.Cdecl)> _
-    Public Shared Sub ANT_AssignChannelEventFunction(ByVal ucANTChannel As Byte, ByVal pfChannelEvent As ANTCallBack, ByVal pucRxBuffer As Integer)
+    Public Shared Sub ANT_AssignChannelEventFunction(ByVal ucANTChannel As Byte, ByVal pfChannelEvent As ANTCallBack, ByVal pucRxBuffer As IntPtr)
     End Sub
     <DllImport("ANT_DLL.dll", EntryPoint:="ANT_UnAssignChannel", CallingConvention:=CallingConvention.Cdecl)> _
     Public Shared Function ANT_UnAssignChannel(ByVal ucANTChannel As Byte) As Integer

@@ -36,8 +36,10 @@ Public Class clsAnalysis
     Public Sub New(ByVal theControl As ZedGraph.ZedGraphControl, ByVal analyzeFields() As String, ByVal forTopic As Boolean)
         GraphControl = theControl
 
-        ' Starts from an empty pane list so each field gets exactly one pane.
+        ' Starts from empty pane and text lists so each field gets exactly one pane, and a reopened
+        ' database one user info and one date/time text.
         GraphControl.MasterPane.PaneList.Clear()
+        GraphControl.MasterPane.GraphObjList.Clear()
         GraphControl.MasterPane.Border.IsVisible = False
         GraphControl.MasterPane.Margin.All = MARGIN_ALL
         GraphControl.MasterPane.Margin.Top = MARGIN_TOP
@@ -309,15 +311,15 @@ Public Class clsAnalysis
                     Next locDictionaryEntry
 
 
-                    'do goal line now so we always get a line
-                    RefreshGoals(analyzeFields, showUnits, analysisInfo)
-
                     locPane.Title.Text = BuildAxisLabel(fld, showUnits, 0)
                     ' Pane titles are hidden only when the HideTitle flag is set.
                     If (analysisInfo And TLConstants.AnalysisInfoFlags.HideTitle) = 0 Then locPane.Title.IsVisible = True Else locPane.Title.IsVisible = False
 
                 End If
             Next fld
+
+            'do goal line now (every pane cleared) so we always get one line
+            RefreshGoals(analyzeFields, showUnits, analysisInfo)
 
         Catch ex As Exception
             MsgBox("Error in clsAnalysis RefreshRanges." & vbCrLf & ex.Message, MsgBoxStyle.Exclamation, "Error")
@@ -568,6 +570,8 @@ Public Class clsAnalysis
         Next
 
         If gProgramIdentity And TLConstants.ProgramIdentityFlags.TCEScheme Then SetColorScheme(True)
+        ' Lays the panes out again for the restored margins and hidden title (Draw kept the printing ones).
+        GraphControl.MasterPane.SetLayout(GraphControl.CreateGraphics, locPaneLayout)
     End Sub
 
     Public Sub SetBaseDimension(ByVal newDim As Single)

@@ -44,6 +44,18 @@ Namespace My
             End Get
         End Property
 
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("MCDII")>  _
+        Public Property ANTMeasurementFormat() As Global.HealthyEdgeLite.TLConstants.CollectorMeasurementFormats
+            Get
+                Return CType(Me("ANTMeasurementFormat"),Global.HealthyEdgeLite.TLConstants.CollectorMeasurementFormats)
+            End Get
+            Set
+                Me("ANTMeasurementFormat") = value
+            End Set
+        End Property
+
     End Class
 End Namespace
 

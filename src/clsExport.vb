@@ -352,7 +352,7 @@ Public Class clsExport
                 ' the function returns False.
                 If Not ExportData Then 'if no data then delete empty file
                     If My.Computer.FileSystem.FileExists(expFilename) Then
-                        My.Computer.FileSystem.DeleteFile(expFilename, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
+                        FileIO.FileSystem.DeleteFile(expFilename, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
                     End If
                 End If
                 ' These are disposed only on the success path. The Catch does not dispose them.

@@ -797,8 +797,8 @@ Public Class clsImport
                                         Else
                                             If impString = "MeasClassID" Then
                                                 ' need to make sure that a predefined class id is convert
-                                                If Not IsDBNull(dsMeasurements.BindingSource.Current.item("MeasClassID")) Then
-                                                    If dsMeasurements.BindingSource.Current.item("MeasClassID") >= SpecialClassID.MinValid Then
+                                                If Not IsDBNull(impMeasurements.BindingSource.Current.item("MeasClassID")) Then
+                                                    If impMeasurements.BindingSource.Current.item("MeasClassID") >= SpecialClassID.MinValid Then
                                                         dsMeasurements.BindingSource.Current.item("MeasClassID") = classDict(impMeasurements.BindingSource.Current.item("MeasClassID"))
                                                     End If
                                                 End If

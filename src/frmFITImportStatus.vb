@@ -7,7 +7,7 @@ Public Class frmFITImportStatus
 
     Private barStatus As New ProgressBar With {.Location = New Point(12, 36), .Size = New Size(316, 20)}
     Private lblStatus As New Label With {.Location = New Point(12, 10), .Size = New Size(316, 20), .AutoEllipsis = True}
-    Private WithEvents btnCancel As New Button With {.Text = "Cancel", .TabStop = False, .Location = New Point(253, 66)}
+    Private WithEvents btnCancel As New Button With {.Text = "Cancel", .Location = New Point(253, 66)}
 
     Public Sub New()
         Text = "Import from watch"

@@ -79,11 +79,8 @@ Partial Public Class frmMain
                 cmd.Parameters.AddWithValue("@id", gdCurrentUserID)
                 cmd.ExecuteNonQuery()
             End Using
-            ' The users are reloaded so their rows carry the new values (and row versions), and the
-            ' grid is bound afresh to the reloaded readings, as when the database is opened.
-            gridMeasurements.DataSource = Nothing
-            Users.RefreshUsersDataset(0, "", "", True, True)
-            SelectUser()
+            ' The users are reloaded so their rows carry the new values (and row versions).
+            RefreshUsers()
         End If
         File.Delete(tempFile)
         MsgBox(count & " weigh-ins imported from " & FITWatchName(watchID) & ".", MsgBoxStyle.Information)

@@ -2,6 +2,7 @@ Imports System.Windows.Forms
 
 ''' <summary>Watch import (TLFit over libFitDLL.so) with FIT files the tests write into a Garmin device folder.</summary>
 Public Class FitTests
+    Implements IDisposable
 
     ''' <summary>Writes FIT files: definition and data messages, either byte order, header and file CRCs.</summary>
     Private Class FitWriter
@@ -86,6 +87,13 @@ Public Class FitTests
     Private Shared ReadOnly T2 As Date = T1.AddDays(1)
 
     Private ReadOnly root As String = Path.Combine(Path.GetTempPath(), "hel-fit-" & Guid.NewGuid.ToString("N"))
+
+    Private ReadOnly configHome As String = Environment.GetEnvironmentVariable("XDG_CONFIG_HOME")
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", configHome)
+        If IO.Directory.Exists(root) Then IO.Directory.Delete(root, True)
+    End Sub
 
     Private Shared Function Fts(ByVal d As Date) As Long
         Return CLng((d.ToUniversalTime() - New Date(1989, 12, 31, 0, 0, 0, DateTimeKind.Utc)).TotalSeconds)

@@ -71,6 +71,7 @@ Public Class ImportExportTests
         AddClass(Master, "Red")
         Dim source = NewDb("source")
         AddUser(source, "P1", "Ann", "Lee", AddClass(source, "Blue"), 70.5F, 71.0F)
+        Sql(source, "UPDATE Measurements SET MeasClassID=NULL WHERE Weight=70.5") ' taken before Ann joined the class
 
         Dim imp = Import(source)
         Assert.True(File.Exists(imp.LastBackupFilename))
@@ -83,7 +84,7 @@ Public Class ImportExportTests
         Assert.Equal(blue, CLng(users.Rows(0)("UserClassID")))
         Dim readings = Sql(Master, "SELECT Weight,MeasClassID FROM Measurements WHERE MeasUserID=@p0 ORDER BY MeasDateTime", users.Rows(0)("UserID"))
         Assert.Equal({70.5F, 71.0F}, readings.Rows.Cast(Of DataRow).Select(Function(r) CSng(r("Weight"))))
-        Assert.All(readings.Rows.Cast(Of DataRow), Sub(r) Assert.Equal(blue, CLng(r("MeasClassID"))))
+        Assert.Equal(blue, CLng(readings.Rows(1)("MeasClassID")))
 
         ' The same file again: the user is matched and every reading is already there.
         imp = Import(source)

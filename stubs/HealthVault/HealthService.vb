@@ -1,6 +1,5 @@
 ' Stands in for Microsoft.Health (HealthVault client): applications, people, records and items kept as XML files in a local folder.
 Imports System.IO
-Imports System.Xml.Linq
 
 Namespace Microsoft.Health
 

@@ -1,5 +1,4 @@
 ' Stands in for Microsoft.Health.ItemTypes: the record items TLHealthVault reads and writes, each stored as XML.
-Imports System.Xml.Linq
 
 Namespace Microsoft.Health.ItemTypes
 

@@ -1,4 +1,3 @@
-Imports System.Windows.Forms
 
 ''' <summary>Watch import (TLFit over libFitDLL.so) with FIT files the tests write into a Garmin device folder.</summary>
 Public Class FitTests

@@ -1,6 +1,4 @@
 Imports System.Xml
-Imports System.Xml.Linq
-Imports System.Windows.Forms
 
 ''' <summary>
 ''' Link, check, unlink and upload through TLHealthVault, on the stand-in store in a temp folder.

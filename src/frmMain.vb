@@ -10,7 +10,6 @@ Public Class frmMain
     Public Users As clsUsers
     Public Measurements As clsMeasurements
     Public Analysis As clsAnalysis
-    Private AnalysisMeasurements As clsMeasurements
     Private ReadOnly AnalysisFields() As String = {"Weight", "BodyFatPercent", "BodyWaterPercent", "MuscleMass", "BodyMassIndex"}
 
     Friend WithEvents gridUsers As New DataGridView
@@ -36,7 +35,6 @@ Public Class frmMain
         Text = "HealthyEdgeLite - " & gdDatabaseFilename
         If Users IsNot Nothing Then Users.Dispose()
         If Measurements IsNot Nothing Then Measurements.Dispose()
-        If AnalysisMeasurements IsNot Nothing Then AnalysisMeasurements.Dispose()
         If Analysis IsNot Nothing Then Analysis.Dispose()
         gdCurrentUserID = 0
         Users = New clsUsers
@@ -44,8 +42,6 @@ Public Class frmMain
         Users.RefreshUsersDataset(0, "", "", False, True)
         Measurements = New clsMeasurements
         Measurements.InitMeasurementsDataset()
-        AnalysisMeasurements = New clsMeasurements
-        AnalysisMeasurements.InitMeasurementsDataset()
         Analysis = New clsAnalysis(graph, AnalysisFields, True)
         gridMeasurements.DataSource = Nothing
         Bind(gridUsers, Users.BindingSource)
@@ -156,7 +152,8 @@ Public Class frmMain
         gridMeasurements.DataSource = Nothing
         Measurements.RefreshMeasurementsDataset(TLConstants.MeasurementSource.All, "", "", True)
         Bind(gridMeasurements, Measurements.BindingSource)
-        Analysis.RefreshDataset(AnalysisFields, AnalysisMeasurements, TLConstants.MeasurementSource.All)
+        ' The chart shows the grid's selected reading, so it loads no readings of its own.
+        Analysis.RefreshDataset(AnalysisFields, Nothing, TLConstants.MeasurementSource.All)
         Analysis.RefreshRanges(AnalysisFields, UserUnits(), UserName(), TLConstants.AnalysisInfoFlags.ShowValueUnits)
         RefreshChartMeasurement()
     End Sub

@@ -52,8 +52,9 @@ Partial Public Class frmMain
             If newID > 0 Then
                 Using conn = TLDatabase.NewConnection(TLDatabase.gdDatabaseFilename)
                     Dim cmd = TLDatabase.NewCommand("", conn)
-                    Dim sql As String = "UPDATE Measurements SET MeasDateTime=@MeasDateTime"
-                    cmd.Parameters.AddWithValue("@MeasDateTime", reading.MeasurementDate)
+                    ' A format without a date (HeightRod) keeps the new row's.
+                    Dim sql As String = "UPDATE Measurements SET MeasDateTime=COALESCE(@MeasDateTime,MeasDateTime)"
+                    cmd.Parameters.AddWithValue("@MeasDateTime", If(reading.MeasurementDate = Nothing, DBNull.Value, CObj(reading.MeasurementDate)))
                     ' A value the format does not carry, or that the scale sent as missing, reads 0
                     ' and leaves its column empty.
                     For Each col As String In ANTColumns()

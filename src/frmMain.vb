@@ -17,6 +17,7 @@ Public Class frmMain
     Private graph As New ZedGraph.ZedGraphControl
     Private lblStatus As New Label
     Private barStatus As New ProgressBar
+    Private WithEvents timerRefresh As New Timer With {.Interval = 5000, .Enabled = True}
 
     Private Sub frmMain_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         BuildWindow()
@@ -64,7 +65,7 @@ Public Class frmMain
         AddButton(buttons, "New user", AddressOf NewUser)
         AddButton(buttons, "Save users", Sub() If Users.Update() Then RefreshUsers())
         AddButton(buttons, "New measurement", AddressOf NewMeasurement)
-        AddButton(buttons, "Save measurements", Sub() If Measurements.Update() Then ReloadMeasurements())
+        AddButton(buttons, "Save measurements", AddressOf ReloadMeasurements)
         For Each grid As DataGridView In {gridUsers, gridMeasurements}
             grid.Dock = DockStyle.Fill
             grid.SelectionMode = DataGridViewSelectionMode.FullRowSelect
@@ -146,9 +147,11 @@ Public Class frmMain
     End Sub
 
     ''' <summary>
-    ''' Reloads the current user's measurements, keeping the selected reading, and the chart.
+    ''' Saves the edits still pending, then reloads the current user's measurements, keeping the
+    ''' selected reading, and the chart. A refused save is dropped, so another copy's value shows.
     ''' </summary>
     Public Sub ReloadMeasurements()
+        Measurements.Update()
         gridMeasurements.DataSource = Nothing
         Measurements.RefreshMeasurementsDataset(TLConstants.MeasurementSource.All, "", "", True)
         Bind(gridMeasurements, Measurements.BindingSource)
@@ -170,11 +173,16 @@ Public Class frmMain
         graph.Invalidate()
     End Sub
 
+    ''' <summary>
+    ''' Not while the window is disposed: drawing the chart then would create its window again, and
+    ''' the program would not end.
+    ''' </summary>
     Private Sub gridMeasurements_SelectionChanged(sender As Object, e As EventArgs) Handles gridMeasurements.SelectionChanged
-        If Analysis IsNot Nothing Then RefreshChartMeasurement()
+        If Analysis IsNot Nothing AndAlso Not Disposing Then RefreshChartMeasurement()
     End Sub
 
     Private Sub NewUser()
+        Users.Update()
         Dim newID As Long = CreateNewUser(1)
         If newID > 0 Then
             gridUsers.DataSource = Nothing
@@ -185,8 +193,21 @@ Public Class frmMain
         End If
     End Sub
 
+    ''' <summary>
+    ''' Another copy of the program may have changed the readings: reloads them, while no edit is pending.
+    ''' </summary>
+    Private Sub timerRefresh_Tick(sender As Object, e As EventArgs) Handles timerRefresh.Tick
+        If Measurements Is Nothing OrElse gridMeasurements.IsCurrentCellInEditMode OrElse gridMeasurements.IsCurrentRowDirty OrElse Measurements.Dataset.HasChanges Then Exit Sub
+        If Measurements.NeedsRefresh() Then ReloadMeasurements()
+    End Sub
+
+    Private Sub frmMain_FormClosed(sender As Object, e As FormClosedEventArgs) Handles Me.FormClosed
+        timerRefresh.Dispose()
+    End Sub
+
     Private Sub NewMeasurement()
         If gdCurrentUserID <= 0 Then Exit Sub
+        Measurements.Update()
         Dim newID As Long = CreateNewMeasurement(gdCurrentUserID, TLConstants.MeasurementSource.Manual)
         If newID > 0 Then
             gridMeasurements.DataSource = Nothing

@@ -98,6 +98,29 @@ Public Class AntTests
     End Sub
 
     <Fact>
+    Public Sub ReadScaleKeepsTheNewRowsDateForAFormatWithoutOne()
+        Dim file As String = Path.Combine(Path.GetTempPath(), "hel-ant-" & Guid.NewGuid.ToString("N") & ".sdf")
+        Assert.True(CreateDatabase(file))
+        gdDatabaseFilename = file
+        CreateNewUser(1, file)
+        Environment.SetEnvironmentVariable("ANT_CAPTURE", WriteCapture({Pkt(&H0, 0, &H80, 0, &HDB, &H6, 0, 0, 0), Pkt(&H20, 0, 0, 0, 0, 0, 0, 0, 0)}))
+        Global.HealthyEdgeLite.My.MySettings.Default.ANTMeasurementFormat = Fmt.HeightRod
+        Try
+            Using main As New frmMain
+                main.Show()
+                Application.DoEvents()
+                main.ReadScale()
+                Dim row As DataRow = main.Measurements.Dataset.Tables("Measurements").Rows.Cast(Of DataRow).Single()
+                Assert.Equal(1755.0F, CSng(row("Height")))
+                Assert.InRange(CDate(row("MeasDateTime")), Now.AddMinutes(-1), Now)
+                main.Close()
+            End Using
+        Finally
+            Global.HealthyEdgeLite.My.MySettings.Default.ANTMeasurementFormat = Fmt.MCDII
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ReadingRoutineKeepsTheValidMeasurementsUntilTheClosingReply()
         Environment.SetEnvironmentVariable("ANT_CAPTURE", TwoReadingsCapture())
         Dim watch = Stopwatch.StartNew()

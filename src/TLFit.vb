@@ -519,7 +519,7 @@ Module TLFit
                 For i3 = 0 To gData3.Count - 1
                     ' If several elements match, the last one wins. A missing file or element
                     ' leaves the serial number as the name.
-                    Result = gData3(i3).InnerXml
+                    Result = gData3(i3).InnerText
                 Next
 
             ElseIf InStr(theDevPath, "CoreService", CompareMethod.Binary) > 0 Then
@@ -535,7 +535,7 @@ Module TLFit
                 gFile2.Load(aFilename)
                 gData2 = gFile2.GetElementsByTagName(FIT_GE_DESCRIPTION_NAME_TAG)
                 For i2 = 0 To gData2.Count - 1
-                    Result = gData2(i2).InnerXml
+                    Result = gData2(i2).InnerText
                 Next
 
             Else
@@ -545,7 +545,7 @@ Module TLFit
                     gFile.Load(aFilename)
                     gData = gFile.GetElementsByTagName(FIT_DISP_NAME_TAG)
                     For i = 0 To gData.Count - 1
-                        Result = gData(i).InnerXml
+                        Result = gData(i).InnerText
                     Next
                 End If
             End If

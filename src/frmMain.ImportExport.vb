@@ -43,6 +43,9 @@ Partial Public Class frmMain
                     MsgBox("The file can't be imported: " & status.ToString & ".", MsgBoxStyle.Exclamation)
                     Exit Sub
                 End If
+                If MsgBox("Should users already in the database take the newer profiles from the file?", MsgBoxStyle.YesNo Or MsgBoxStyle.Question) = MsgBoxResult.Yes Then
+                    imp.Format = imp.Format Or clsImport.ImportFormat.UpdateProfile
+                End If
                 imp.ImportData(dlg.FileName, lblStatus, barStatus)
                 MsgBox(imp.ImportSummary & vbLf & vbLf & "Log: " & imp.LastLogFilename, MsgBoxStyle.Information)
             End Using

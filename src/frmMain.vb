@@ -63,7 +63,7 @@ Public Class frmMain
         AddMenu(menu, "&HealthVault", {"&Link", "C&heck link", "&Unlink", "Upload &current measurement"},
                 {AddressOf HealthVaultLink, AddressOf HealthVaultCheck, AddressOf HealthVaultUnlink, AddressOf HealthVaultUpload})
         AddButton(buttons, "New user", AddressOf NewUser)
-        AddButton(buttons, "Save users", Sub() If Users.Update() Then RefreshUsers())
+        AddButton(buttons, "Save users", Sub() If SaveUsers() Then RefreshUsers())
         AddButton(buttons, "New measurement", AddressOf NewMeasurement)
         AddButton(buttons, "Save measurements", AddressOf ReloadMeasurements)
         For Each grid As DataGridView In {gridUsers, gridMeasurements}
@@ -181,8 +181,20 @@ Public Class frmMain
         If Analysis IsNot Nothing AndAlso Not Disposing Then RefreshChartMeasurement()
     End Sub
 
+    ''' <summary>
+    ''' Saves the users' edits, each changed row stamped with the time of the save in LastModifiedDate,
+    ''' which an import compares to decide whose profile is newer.
+    ''' </summary>
+    Private Function SaveUsers() As Boolean
+        Users.BindingSource.EndEdit()
+        For Each row As DataRow In Users.Dataset.Tables("Users").Select("", "", DataViewRowState.ModifiedCurrent)
+            row("LastModifiedDate") = Now
+        Next
+        Return Users.Update()
+    End Function
+
     Private Sub NewUser()
-        Users.Update()
+        SaveUsers()
         Dim newID As Long = CreateNewUser(1)
         If newID > 0 Then
             gridUsers.DataSource = Nothing

@@ -72,10 +72,16 @@ Namespace System.Data.SqlServerCe
         Public Overrides Function GetDataTypeName(ordinal As Integer) As String
             Return Inner.GetDataTypeName(ordinal)
         End Function
+        ''' <summary>A column declared real is SQL Compact's 4-byte float, handed out as Single.</summary>
+        Private Function IsReal(ordinal As Integer) As Boolean
+            Return String.Equals(Inner.GetDataTypeName(ordinal), "real", StringComparison.OrdinalIgnoreCase)
+        End Function
         Public Overrides Function GetFieldType(ordinal As Integer) As Type
+            If IsReal(ordinal) Then Return GetType(Single)
             Return Inner.GetFieldType(ordinal)
         End Function
         Public Overrides Function GetValue(ordinal As Integer) As Object
+            If IsReal(ordinal) AndAlso Not Inner.IsDBNull(ordinal) Then Return CSng(Inner.GetDouble(ordinal))
             Return Inner.GetValue(ordinal)
         End Function
         Public Overrides Function GetValues(values() As Object) As Integer

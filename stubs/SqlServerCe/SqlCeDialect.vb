@@ -10,12 +10,16 @@ Namespace System.Data.SqlServerCe
 
         Private ReadOnly Inv As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
 
-        ''' <summary>A parameter value as SQLite stores it: dates as DateFormat text, Booleans as 1/0.</summary>
+        ''' <summary>
+        ''' A parameter value as SQLite stores it: dates as DateFormat text, Booleans as 1/0, a Single as the
+        ''' value it shows (72.35, not 72.3499984741211), as SQL Compact keeps a real.
+        ''' </summary>
         Friend Function ToStored(ByVal value As Object) As Object
             If value Is Nothing Then Return DBNull.Value
             If TypeOf value Is Date Then Return CDate(value).ToString(DateFormat, Inv)
             If TypeOf value Is Boolean Then Return If(CBool(value), 1, 0)
             If TypeOf value Is [Enum] Then Return Convert.ToInt64(value)
+            If TypeOf value Is Single Then Return Double.Parse(CSng(value).ToString(Inv), Inv)
             Return value
         End Function
 

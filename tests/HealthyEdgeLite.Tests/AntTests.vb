@@ -92,6 +92,8 @@ Public Class AntTests
             Assert.Equal({73.1F, 72.5F}, rows.Select(Function(r) CSng(r("Weight"))))
             Assert.Equal(#3/5/2024 9:41:30 AM#, CDate(rows(0)("MeasDateTime")))
             Assert.Equal(23.5F, CSng(rows(1)("BodyFatPercent")))
+            ' Stored as the scale sent it, so the first reading's change reads 0.
+            Assert.Equal({"73.1", "0"}, {"Weight", "WeightChange"}.Select(Function(c) main.gridMeasurements.Rows(0).Cells(c).FormattedValue))
             Assert.True(IsDBNull(rows(1)("BodyWaterPercent")))
             main.Close()
         End Using

@@ -110,7 +110,7 @@ Public Class FitTests
     ''' 12-byte header, developer data, a compressed timestamp). Returns the device folder.</summary>
     Private Function MakeWatch() As String
         Dim dev As String = Device("3888")
-        IO.File.WriteAllText(Path.Combine(dev, "GarminDevice.XML"), "<Device><Model><DisplayName>Forerunner Test</DisplayName></Model></Device>")
+        IO.File.WriteAllText(Path.Combine(dev, "GarminDevice.XML"), "<Device><Model><DisplayName>Forerunner &amp; Test</DisplayName></Model></Device>")
         Call New FitWriter().Def(0, 3, {{0, 16, 7}, {1, 1, 0}, {2, 1, 2}, {3, 1, 2}}).Msg(0, "Anna", 0, 34, 172) _
             .Save(Path.Combine(dev, "Settings", "user.fit"), T1)
         Call New FitWriter().Def(0, 30, ScaleFields).Msg(0, Fts(T1), 7250, 2210, 5500, 320, 5400, 6601, 5, 9000, 35, 7) _
@@ -189,6 +189,7 @@ Public Class FitTests
             main.ImportFromWatch()
             Assert.Equal(Stamp(T2.AddDays(1), 69.9), Weights(userID).Last())
             Assert.Equal(4, Weights(userID).Length)
+            Assert.Equal("69.9", main.gridMeasurements.Rows(3).Cells("Weight").FormattedValue)
             main.Close()
         End Using
     End Sub
@@ -200,7 +201,7 @@ Public Class FitTests
         Dim other As String = Device("4000")
         Assert.True(FITFillWatches(TLConstants.Units.Kg, gdDatabaseFilename))
         Dim w As clsWatch = gfWatches(dev)
-        Assert.Equal({"Forerunner Test", "Forerunner Test"}, {w.DisplayName, FITWatchName(dev)})
+        Assert.Equal({"Forerunner & Test", "Forerunner & Test"}, {w.DisplayName, FITWatchName(dev)})
         Assert.StartsWith("Anna, 34 yr old female 172", w.ProfileSummary)
         Assert.Contains(T1.ToString & " - 72.5 kg", w.RecordsSummary)
         Assert.Contains(T2.AddSeconds(20).ToString & " - 70.8 kg", w.RecordsSummary)

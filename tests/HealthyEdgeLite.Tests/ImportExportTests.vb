@@ -59,8 +59,9 @@ Public Class ImportExportTests
         Return id
     End Function
 
-    Private Function Import(ByVal file As String) As clsImport
+    Private Function Import(ByVal file As String, Optional ByVal extra As clsImport.ImportFormat = clsImport.ImportFormat.None) As clsImport
         Dim imp = frmMain.NewImport(file, TLConstants.Units.Kg)
+        imp.Format = imp.Format Or extra
         Assert.Equal(clsImport.ImportFileStatus.Good, imp.CheckFileFormat(file))
         Assert.True(imp.ImportData(file, New Label, New ProgressBar))
         Return imp
@@ -92,6 +93,41 @@ Public Class ImportExportTests
         Assert.Contains(ResStrings.MeasurementsAdded & 0, imp.ImportSummary)
         Assert.Equal(1, Sql(Master, "SELECT UserID FROM Users").Rows.Count)
         Assert.Equal(2, Sql(Master, "SELECT MeasID FROM Measurements").Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub DatabaseImportReportsAUserWithoutAnIDAndTakesTheOthers()
+        Dim source = NewDb("source")
+        CreateNewUser(1, source)
+        AddUser(source, "P2", "Bo", "Ek", 0, 80.0F)
+
+        Dim imp = Import(source)
+        Assert.Contains(ResStrings.UserErrors & 1, imp.ImportSummary)
+        Assert.Contains(ResStrings.Missing & ID_CALLED, File.ReadAllText(imp.LastLogFilename))
+        Dim readings = Sql(Master, "SELECT Users.PublicUserID,Measurements.Weight FROM Users,Measurements WHERE Measurements.MeasUserID=Users.UserID")
+        Assert.Equal({"P2:80"}, readings.Rows.Cast(Of DataRow).Select(Function(r) r(0) & ":" & r(1)))
+    End Sub
+
+    <Fact>
+    Public Sub AProfileSavedInTheMainWindowReplacesAnOlderOneOnlyWhenAsked()
+        AddUser(Master, "P1", "Ann", "Lee", 0)
+        Sql(Master, "UPDATE Users SET Height=160,LastModifiedDate=@p0", #1/1/2024#)
+        Dim source = NewDb("source")
+        AddUser(source, "P1", "Ann", "Lee", 0)
+        gdDatabaseFilename = source
+        Using main As New frmMain
+            main.Show()
+            Application.DoEvents()
+            main.Users.BindingSource.Current("Height") = 170
+            MainWindowTests.Click(main, "Save users")
+            main.Close()
+        End Using
+        gdDatabaseFilename = Master
+
+        Import(source)
+        Assert.Equal(160.0, Sql(Master, "SELECT Height FROM Users").Rows(0)(0))
+        Import(source, clsImport.ImportFormat.UpdateProfile)
+        Assert.Equal(170.0, Sql(Master, "SELECT Height FROM Users").Rows(0)(0))
     End Sub
 
     <Fact>

@@ -7,7 +7,7 @@ Public Class MainWindowTests
         Return file
     End Function
 
-    Private Shared Sub Click(main As frmMain, text As String)
+    Friend Shared Sub Click(main As frmMain, text As String)
         main.Controls.OfType(Of FlowLayoutPanel).SelectMany(Function(p) p.Controls.OfType(Of Button)).First(Function(b) b.Text = text).PerformClick()
     End Sub
 

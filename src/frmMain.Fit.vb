@@ -57,9 +57,11 @@ Partial Public Class frmMain
             status.Close()
         End Using
         If count > 0 Then
-            ' The rows are filled in a set of their own, apart from the grid's.
+            ' The rows are filled in a set of their own, apart from the grid's, unsorted so that a row
+            ' keeps its place when FITFillMeasurement changes its date.
             Using fitMeasurements As New clsMeasurements
                 fitMeasurements.InitMeasurementsDataset()
+                fitMeasurements.BindingSource.RemoveSort()
                 For Each aLine As String In File.ReadAllLines(tempFile)
                     Dim newID As Long = CreateNewMeasurement(gdCurrentUserID, TLConstants.MeasurementSource.FITWatch)
                     If newID > 0 Then

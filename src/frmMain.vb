@@ -213,7 +213,7 @@ Public Class frmMain
         If Measurements.NeedsRefresh() Then ReloadMeasurements()
     End Sub
 
-    Private Sub frmMain_FormClosed(sender As Object, e As FormClosedEventArgs) Handles Me.FormClosed
+    Private Sub frmMain_Disposed(sender As Object, e As EventArgs) Handles Me.Disposed
         timerRefresh.Dispose()
     End Sub
 

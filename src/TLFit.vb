@@ -73,8 +73,8 @@ Module TLFit
         Dim CSVFilename As String
         Dim CSVFile As String
         Dim aCSVLine As String
-        Dim ReadStream As StreamReader
-        Dim WriteStream As StreamWriter
+        Dim ReadStream As StreamReader = Nothing
+        Dim WriteStream As StreamWriter = Nothing
 
         Try
             FITPath = FITRecordsPath(theWatch.DevicePath)
@@ -165,9 +165,9 @@ Module TLFit
 
                     ' Finds the oldest file written strictly after the one just read. Another file
                     ' with exactly the same write time is never reached, and the loop ends when no
-                    ' newer file is left.
+                    ' newer file is left, or on Cancel.
                     theNewestFilename = FITGetFilenameByAge(FITPath, False, theNewestFilename)
-                Loop Until Len(theNewestFilename) = 0
+                Loop Until Len(theNewestFilename) = 0 Or callingForm.DialogResult = DialogResult.Cancel
 
                 callingForm.MaxOut("", False)
                 WriteStream.Close()
@@ -180,6 +180,8 @@ Module TLFit
             End If
 
         Catch ex As Exception
+            If ReadStream IsNot Nothing Then ReadStream.Close()
+            If WriteStream IsNot Nothing Then WriteStream.Close()
             MsgBox(My.Resources.ResStrings.ErrorIn & "FITGetAllRecords." & vbCrLf & ex.Message, MsgBoxStyle.Exclamation, My.Resources.ResStrings.ErrorString)
         End Try
 
@@ -360,7 +362,7 @@ Module TLFit
     'Fills gfWatches Dictionary with the watches found, their profile and data summaries and their assigned users
     Public Function FITFillWatches(theUnits As TLConstants.Units, ByVal databaseFilename As String) As Boolean
 
-        Dim myConn As SqlCeConnection
+        Dim myConn As SqlCeConnection = Nothing
         Dim myReader As SqlCeDataReader
         Dim topPath As String
         Dim theDisplayName As String
@@ -478,6 +480,7 @@ Module TLFit
             If gfWatches.Count > 0 Then Result = True
 
         Catch ex As Exception
+            If myConn IsNot Nothing Then myConn.Close()
             MsgBox(My.Resources.ResStrings.ErrorIn & "FITFillWatches." & vbCrLf & ex.Message, MsgBoxStyle.Exclamation, My.Resources.ResStrings.ErrorString)
         End Try
 

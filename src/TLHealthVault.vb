@@ -96,7 +96,7 @@ Partial Module TLHealthVault
         Try
 
             ' The second block runs only when the user pressed OK and nothing threw. Every other
-            ' result skips it.
+            ' result skips it, but the client is disposed in every case.
             If rtnValue = TLConstants.HealthVaultResult.NotProvisioned Then
                 If people IsNot Nothing Then
                     ' Only the first authorized person and that person's selected record are kept;
@@ -111,9 +111,8 @@ Partial Module TLHealthVault
                         rtnValue = TLConstants.HealthVaultResult.NoError
                     End If
                 End If
-
-                healthClientApp.Dispose()
             End If
+            If healthClientApp IsNot Nothing Then healthClientApp.Dispose()
 
         Catch wex As System.Net.WebException    ' no internet
             rtnValue = TLConstants.HealthVaultResult.NoInternet
@@ -171,8 +170,10 @@ Partial Module TLHealthVault
             healthClientApp.Dispose()
 
         Catch wex As System.Net.WebException
+            If healthClientApp IsNot Nothing Then healthClientApp.Dispose()
             rtnValue = TLConstants.HealthVaultResult.NoInternet
         Catch nhx As Microsoft.Health.HealthServiceException
+            If healthClientApp IsNot Nothing Then healthClientApp.Dispose()
             rtnValue = TLConstants.HealthVaultResult.NotProvisioned
         Catch ex As Exception
             MsgBox(My.Resources.ResStrings.ErrorIn & "CheckProvisionHealthVault." & vbCrLf & ex.Message, MsgBoxStyle.Exclamation, My.Resources.ResStrings.ErrorString)
@@ -251,8 +252,10 @@ Partial Module TLHealthVault
             End If
 
         Catch wex As System.Net.WebException
+            If healthClientApp IsNot Nothing Then healthClientApp.Dispose()
             rtnValue = TLConstants.HealthVaultResult.NoInternet
         Catch nhx As Microsoft.Health.HealthServiceException
+            If healthClientApp IsNot Nothing Then healthClientApp.Dispose()
         Catch ex As Exception
             MsgBox(My.Resources.ResStrings.ErrorIn & "RemoveUserProvisionHealthVault." & vbCrLf & ex.Message, MsgBoxStyle.Exclamation, My.Resources.ResStrings.ErrorString)
             If healthClientApp IsNot Nothing Then
@@ -547,8 +550,7 @@ Partial Module TLHealthVault
                                     My.Resources.ResStrings.enabe_ToLink, MsgBoxStyle.Exclamation, My.Resources.ResStrings.UploadFailed)
                         End If
 
-                        ' Disposal here covers only the normal path. The general handler below
-                        ' disposes on unexpected errors.
+                        ' Disposal here covers the normal path. The handlers below dispose on errors.
                         If healthClientApp IsNot Nothing Then
                             healthClientApp.Dispose()
                         End If
@@ -560,11 +562,13 @@ Partial Module TLHealthVault
         Catch wex As System.Net.WebException    ' No internet
             ' Network failures from any step end here, including the rethrow from the stored-id
             ' attempt. Nothing is retried and False is returned.
+            If healthClientApp IsNot Nothing Then healthClientApp.Dispose()
             MsgBox(My.Resources.ResStrings.CouldNotUploadThe_measurement & _
                     LCase(TLMain.MEASUREMENT_CALLED) & _
                     My.Resources.ResStrings.ToHealthVaultMakeSureYourInternetConnectionIsWorkingCorrectly, MsgBoxStyle.Exclamation, My.Resources.ResStrings.UploadFailed)
         Catch nhx As Microsoft.Health.HealthServiceException
             ' Service errors are reported to the user as the account no longer being linked.
+            If healthClientApp IsNot Nothing Then healthClientApp.Dispose()
             MsgBox(My.Resources.ResStrings.CouldNotUploadThe_measurement & _
                     LCase(TLMain.MEASUREMENT_CALLED) & _
                     My.Resources.ResStrings.upload_ToHealthVaultThe_user & _

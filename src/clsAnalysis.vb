@@ -9,6 +9,7 @@ Public Class clsAnalysis
     Private Conn As SqlCeConnection                     'local copies of form objects
 
     Private locPaneLayout As ZedGraph.PaneLayout        'layout for subpanes
+    Private locMarginBottom As Single                   'bottom margin set by New, put back by RestoreFromPrinting
     Private Const MARGIN_ALL As Integer = 5
     Private Const MARGIN_TOP As Integer = 25            'margin sizes
     Private Const MARGIN_BOTTOM As Integer = 20
@@ -48,6 +49,7 @@ Public Class clsAnalysis
         Else
             GraphControl.MasterPane.Margin.Bottom = 40
         End If
+        locMarginBottom = GraphControl.MasterPane.Margin.Bottom
         GraphControl.MasterPane.InnerPaneGap = 15
 
         'add user info and date/time text objects
@@ -555,9 +557,7 @@ Public Class clsAnalysis
 
         GraphControl.MasterPane.Margin.All = MARGIN_ALL
         GraphControl.MasterPane.Margin.Top = MARGIN_TOP
-        ' The restore always uses MARGIN_BOTTOM, even when the constructor set 40 for a non-topic
-        ' view.
-        GraphControl.MasterPane.Margin.Bottom = MARGIN_BOTTOM
+        GraphControl.MasterPane.Margin.Bottom = locMarginBottom
 
         GraphControl.MasterPane.Title.IsVisible = False
 
@@ -571,7 +571,9 @@ Public Class clsAnalysis
 
         If gProgramIdentity And TLConstants.ProgramIdentityFlags.TCEScheme Then SetColorScheme(True)
         ' Lays the panes out again for the restored margins and hidden title (Draw kept the printing ones).
-        GraphControl.MasterPane.SetLayout(GraphControl.CreateGraphics, locPaneLayout)
+        Using g As Graphics = GraphControl.CreateGraphics
+            GraphControl.MasterPane.SetLayout(g, locPaneLayout)
+        End Using
     End Sub
 
     Public Sub SetBaseDimension(ByVal newDim As Single)
@@ -650,7 +652,7 @@ Public Class clsAnalysis
         End If
 
         'set the layout first
-        GraphControl.MasterPane.SetLayout(GraphControl.CreateGraphics, newLayout)
+        GraphControl.MasterPane.SetLayout(g, newLayout)
 
 
         'change title size
@@ -686,7 +688,7 @@ Public Class clsAnalysis
         GraphControl.MasterPane.Margin.Bottom = windowHeight
 
         'set the layout back
-        GraphControl.MasterPane.SetLayout(GraphControl.CreateGraphics, locPaneLayout)
+        GraphControl.MasterPane.SetLayout(g, locPaneLayout)
         'resize master pane back
         GraphControl.MasterPane.ReSize(g, rct)
         g.Dispose()

@@ -117,7 +117,8 @@ Public Class clsExport
             End If
             If ok Then
                 ' The file is opened before any row is known to exist. If nothing is exported it
-                ' is removed again below.
+                ' is removed again below, unless this run appended to an existing file.
+                Dim appendedToFile As Boolean = doAppend And My.Computer.FileSystem.FileExists(expFilename)
                 outfile = My.Computer.FileSystem.OpenTextFileWriter(expFilename, doAppend, System.Text.Encoding.Default)
                 ' Format is a bit set. CommaDelimited unset means tab-delimited output.
                 If (Me.Format And ExportFormat.CommaDelimited) Then
@@ -152,7 +153,7 @@ Public Class clsExport
                     Next
 
                     If ((Me.Format And ExportFormat.AllMeasurementDates) = 0) Then
-                        dateRangeSQL = " AND MeasDateTime>=CONVERT(datetime,'" & Strings.Format(Me.FromDate, "MM/dd/yyyy") & "') AND MeasDateTime<=CONVERT(datetime,'" & Strings.Format(Me.ToDate, "MM/dd/yyyy") & "')"
+                        dateRangeSQL = " AND MeasDateTime>=CONVERT(datetime,'" & Strings.Format(Me.FromDate, "MM/dd/yyyy") & "') AND MeasDateTime<CONVERT(datetime,'" & Strings.Format(Me.ToDate.AddDays(1), "MM/dd/yyyy") & "')"
                     Else
                         dateRangeSQL = ""
                     End If
@@ -267,6 +268,7 @@ Public Class clsExport
                                         theMeasurements.BindingSource.MoveNext()
                                     Next k
                                 End If
+                                theMeasurements.Dispose()
                                 If Not haveMeas Then
                                     Dim foundMeas As Boolean = False
                                     thisLine = ""
@@ -350,18 +352,19 @@ Public Class clsExport
                 ' Deleting goes to the Recycle Bin rather than erasing the file. On an exception
                 ' this block is never reached, so the file is closed by the Catch but kept, and
                 ' the function returns False.
-                If Not ExportData Then 'if no data then delete empty file
+                If Not ExportData And Not appendedToFile Then 'if no data then delete empty file
                     If My.Computer.FileSystem.FileExists(expFilename) Then
                         FileIO.FileSystem.DeleteFile(expFilename, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
                     End If
                 End If
-                ' These are disposed only on the success path. The Catch does not dispose them.
-                theUsers.Dispose()
-                theClasses.Dispose()
             End If
+            ' The Catch does not dispose these.
+            theUsers.Dispose()
+            theClasses.Dispose()
 
         Catch excep As Exception
             If Not outfile Is Nothing Then outfile.Close()
+            ExportData = False
             MsgBox(My.Resources.ResStrings.ErrorIn & ThisMethod & "." & vbCrLf & excep.Message, MsgBoxStyle.Exclamation, My.Resources.ResStrings.ErrorString)
         End Try
     End Function
@@ -437,7 +440,7 @@ Public Class clsExport
                 ElseIf (aField = "Status") Then
                     ret = TLMain.UserStatusString(theUsers.BindingSource.Current("Status"))
                 ElseIf (aField = "WeightOnly") Then
-                    If Not IsDBNull(gdUserTableReader("WeightOnly")) AndAlso theUsers.BindingSource.Current("WeightOnly") > 0 Then ret = "Yes" Else ret = "No"
+                    If Not IsDBNull(theUsers.BindingSource.Current("WeightOnly")) AndAlso theUsers.BindingSource.Current("WeightOnly") > 0 Then ret = "Yes" Else ret = "No"
                 ElseIf (aField = "WholeReverseName") Then
                     ret = theUsers.LastnameFirstname()
                 ElseIf (aField = "WholeName") Then

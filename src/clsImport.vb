@@ -428,11 +428,12 @@ Public Class clsImport
                     ' Get a row of data from the text file.
                     impString = Trim(impSR.ReadLine())
                     data = impString.Split(sepString)
-                    ' Check if there are too many fields
-                    If data.Count > origFieldList.Count Then
+                    ' Check if there are too few fields
+                    If data.Count < origFieldList.Count Then
                         Dim newString As String = ""
-                        newString.PadRight(origFieldList.Count, sepString)
+                        newString = newString.PadRight(origFieldList.Count - data.Count, sepString)
                         impString = impString + newString
+                        data = impString.Split(sepString)
                     End If
                     ' A text row is matched only when both first and last names are non-blank.
                     ' Otherwise it is reported as missing an ID or name. Fields must list
@@ -452,10 +453,10 @@ Public Class clsImport
                         newID = CreateNewUser(1, DestinationFilename)
                         If newID > 0 Then
                             dsUsers.RefreshUsersDataset(newID, "", "", False, False)
+                            addUsers = addUsers + 1
                         Else
                             errList.Add(ResStrings.UnableToAddNewUser + publicID + ".")
                         End If
-                        addUsers = addUsers + 1
                         ' OKToChange marks a user created by this import. Such a user skips the
                         ' identity check and is always filled in.
                         OKToChange = True
@@ -473,9 +474,9 @@ Public Class clsImport
                                 ' True result blocks the update and adds a row error below.
                                 If impUsers.BindingSource.Current.item("NameLast") = dsUsers.BindingSource.Current.item("NameLast") And _
                                             impUsers.BindingSource.Current.item("NameFirst") = dsUsers.BindingSource.Current.item("NameFirst") And _
-                                            impUsers.BindingSource.Current.item("NameMiddle") = dsUsers.BindingSource.Current.item("NameMiddle") And _
-                                            impUsers.BindingSource.Current.item("Birthday") = dsUsers.BindingSource.Current.item("Birthday") And _
-                                            impUsers.BindingSource.Current.item("Gender") = dsUsers.BindingSource.Current.item("Gender") Then
+                                            impUsers.BindingSource.Current.item("NameMiddle") & "" = dsUsers.BindingSource.Current.item("NameMiddle") & "" And _
+                                            impUsers.BindingSource.Current.item("Birthday") & "" = dsUsers.BindingSource.Current.item("Birthday") & "" And _
+                                            impUsers.BindingSource.Current.item("Gender") & "" = dsUsers.BindingSource.Current.item("Gender") & "" Then
                                     result = False
                                 End If
                             Else
@@ -560,19 +561,19 @@ Public Class clsImport
                                         result = False
                                         If origFieldList.Contains("NameMiddle") Then
                                             impValue = ImportTextToValue("NameMiddle", data(origFieldList.IndexOf("NameMiddle")))
-                                            If impValue <> dsUsers.BindingSource.Current.item("NameMiddle") Then
+                                            If impValue & "" <> dsUsers.BindingSource.Current.item("NameMiddle") & "" Then
                                                 result = True
                                             End If
                                         End If
                                         If origFieldList.Contains("Birthday") Then
                                             impValue = ImportTextToValue("Birthday", data(origFieldList.IndexOf("Birthday")))
-                                            If impValue <> dsUsers.BindingSource.Current.item("Birthday") Then
+                                            If impValue & "" <> dsUsers.BindingSource.Current.item("Birthday") & "" Then
                                                 result = True
                                             End If
                                         End If
                                         If origFieldList.Contains("Gender") Then
                                             impValue = ImportTextToValue("Gender", data(origFieldList.IndexOf("Gender")))
-                                            If impValue <> dsUsers.BindingSource.Current.item("Gender") Then
+                                            If impValue & "" <> dsUsers.BindingSource.Current.item("Gender") & "" Then
                                                 result = True
                                             End If
                                         End If

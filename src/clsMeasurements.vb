@@ -252,16 +252,16 @@ Public Class clsMeasurements
             'Add the weight-first weight and bfp-first BFP values, if possible. Otherwise, do just subtraction which
             'generates 0's or nulls, depending on the original value.
             If firstWeight > 0 Then
-                ' For example, a first weight of 80.5 gives Weight-80.5, so a later 78 shows a
-                ' WeightChange of -2.5.
-                selectFields = selectFields & ",(Weight-" & firstWeight & ") AS WeightChange"
+                ' For example, a first weight of 80.5 gives Weight- 80.5 (Str writes a point in
+                ' every culture), so a later 78 shows a WeightChange of -2.5.
+                selectFields = selectFields & ",(Weight-" & Str(firstWeight) & ") AS WeightChange"
             Else
                 ' Weight-Weight gives 0 for a value and null for a null weight, so the column
                 ' still exists.
                 selectFields = selectFields & ",(Weight-Weight) AS WeightChange"
             End If
             If firstBFP > 0 Then
-                selectFields = selectFields & ",(BodyFatPercent-" & firstBFP & ") AS BodyFatPercentChange"
+                selectFields = selectFields & ",(BodyFatPercent-" & Str(firstBFP) & ") AS BodyFatPercentChange"
             Else
                 selectFields = selectFields & ",(BodyFatPercent-BodyFatPercent) AS BodyFatPercentChange"
             End If
@@ -283,12 +283,12 @@ Public Class clsMeasurements
             'If a specific list is requested, add the weight-first weight and bfp-first BFP values, if possible. Otherwise, do just
             'subtraction which generates 0's or nulls, depending on the original value.
             If firstWeight > 0 Then
-                selectFields = selectFields & ",(Weight-" & firstWeight & ") AS WeightChange"
+                selectFields = selectFields & ",(Weight-" & Str(firstWeight) & ") AS WeightChange"
             Else
                 selectFields = selectFields & ",(Weight-Weight) AS WeightChange"
             End If
             If firstBFP > 0 Then
-                selectFields = selectFields & ",(BodyFatPercent-" & firstBFP & ") AS BodyFatPercentChange"
+                selectFields = selectFields & ",(BodyFatPercent-" & Str(firstBFP) & ") AS BodyFatPercentChange"
             Else
                 selectFields = selectFields & ",(BodyFatPercent-BodyFatPercent) AS BodyFatPercentChange"
             End If
@@ -351,7 +351,6 @@ Public Class clsMeasurements
                         'See if there's a measurement on the old date
                         i = FindMeasurement(prevMeasDateTime, theMeasSource)
                         If i >= 0 Then
-                            ' FindMeasurement filters on gdCurrentUserID, not on theUserID.
                             newMeasID = BindingSource.Find("MeasID", i)
                             BindingSource.Position = newMeasID
                         Else
@@ -450,12 +449,13 @@ Public Class clsMeasurements
     End Function
 
     ''' <summary>
-    ''' Returns the MeasID of the earliest reading on or after theDate for gdCurrentUserID. Returns
-    ''' -1 if there is none or on error. Conn must be closed on entry, and Finally closes it again.
+    ''' Returns the MeasID of the earliest reading on or after theDate for the user last loaded
+    ''' (gdCurrentUserID when all users were). Returns -1 if there is none or on error. Conn must
+    ''' be closed on entry, and Finally closes it again.
     ''' </summary>
     Public Function FindMeasurement(ByVal theDate As Date, ByVal theMeasSource As TLConstants.MeasurementSource) As Long
         Dim cmd As SqlCeCommand = Nothing
-        Dim reader As SqlCeDataReader
+        Dim reader As SqlCeDataReader = Nothing
         Dim strSQL As String
         Dim theMeasID As Long = -1
 
@@ -466,7 +466,7 @@ Public Class clsMeasurements
                  ",Status" & _
                  ",Source" & _
                  " FROM Measurements" & _
-                 " WHERE MeasUserID=" & gdCurrentUserID & _
+                 " WHERE MeasUserID=" & If(locUserID > 0, locUserID, gdCurrentUserID) & _
                  " AND Status=" & 1 & _
                  " AND MeasDateTime>=CONVERT(datetime,'" & FormatDateTimeForDatabase(theDate) & "')"
 
@@ -492,6 +492,7 @@ Public Class clsMeasurements
 
         Finally
             ' Clean up after ourselves
+            If reader IsNot Nothing Then reader.Close()
             If cmd IsNot Nothing Then cmd.Dispose()
             If Conn.State = ConnectionState.Open Then Conn.Close()
         End Try
@@ -537,7 +538,7 @@ Public Class clsMeasurements
     ''' </summary>
     Public Function GetMeasurementTimestamp(ByVal theMeasID As Long) As Long
         Dim cmd As SqlCeCommand = Nothing
-        Dim reader As SqlCeDataReader
+        Dim reader As SqlCeDataReader = Nothing
         Dim strSQL As String
         Dim theTimestamp As Long = -1
 
@@ -567,6 +568,7 @@ Public Class clsMeasurements
 
         Finally
             ' Clean up after ourselves
+            If reader IsNot Nothing Then reader.Close()
             If cmd IsNot Nothing Then cmd.Dispose()
             If Conn.State = ConnectionState.Open Then Conn.Close()
         End Try
@@ -581,7 +583,7 @@ Public Class clsMeasurements
     ''' </summary>
     Public Function GetCurrentMeasurementsCount(ByVal theUserID As Long) As Long
         Dim cmd As SqlCeCommand = Nothing
-        Dim reader As SqlCeDataReader
+        Dim reader As SqlCeDataReader = Nothing
         Dim strSQL As String
         Dim theCount As Long = -1
 
@@ -603,6 +605,7 @@ Public Class clsMeasurements
 
         Finally
             ' Clean up after ourselves
+            If reader IsNot Nothing Then reader.Close()
             If cmd IsNot Nothing Then cmd.Dispose()
             If Conn.State = ConnectionState.Open Then Conn.Close()
         End Try

@@ -121,6 +121,17 @@ Public Class DatabaseTests
         Assert.False(m.RefreshMeasurementsDataset(Src.ANTScale, "", "", False, user))
         Assert.True(m.RefreshMeasurementsDataset(Src.All, "", "Weight>=80", False, user))
         Assert.Equal(2L, m.Count)
+
+        ' A fractional first weight under a culture whose decimal separator is a comma.
+        AddMeas(user, #2/1/2024#, 80.5, Nothing)
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.True(m.RefreshMeasurementsDataset(Src.All, "", "", False, user))
+            Assert.Equal(0.0, CDbl(Cur(m.BindingSource, "WeightChange")), 3)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
     End Sub
 
     <Fact>

@@ -227,6 +227,13 @@ Public Class FitTests
         FITFillWatches(TLConstants.Units.Kg, gdDatabaseFilename)
         Dim watch As clsWatch = gfWatches(dev)
         Dim lastDate As Date = #1/1/1990#, lastFile As String = ""
+        ' Cancel ends the import at the file being read; later files are not read.
+        Using status As New frmFITImportStatus
+            status.DialogResult = DialogResult.Cancel
+            Dim cancelDate As Date = lastDate, cancelFile As String = lastFile
+            Assert.Equal(0, FITGetAllRecords(watch, cancelDate, cancelFile, Path.Combine(root, "out.csv"), TLConstants.FitRecordTypes.Scale, status))
+            Assert.Equal("w1.fit", cancelFile)
+        End Using
         Assert.True(FITNewRecordsPresent(watch, lastDate, lastFile))
         Assert.Equal(3, ReadAll(watch, lastDate, lastFile).Length)
         Assert.Equal({"w2.fit", T2.AddMinutes(1).AddSeconds(1).ToString}, {lastFile, lastDate.ToString})

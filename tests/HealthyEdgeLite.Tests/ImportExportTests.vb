@@ -87,7 +87,10 @@ Public Class ImportExportTests
         Assert.Equal({70.5F, 71.0F}, readings.Rows.Cast(Of DataRow).Select(Function(r) CSng(r("Weight"))))
         Assert.Equal(blue, CLng(readings.Rows(1)("MeasClassID")))
 
-        ' The same file again: the user is matched and every reading is already there.
+        ' The same file again, the user's birthday empty in both: the user is matched and every
+        ' reading is already there.
+        Sql(source, "UPDATE Users SET Birthday=NULL")
+        Sql(Master, "UPDATE Users SET Birthday=NULL")
         imp = Import(source)
         Assert.Contains(ResStrings.UsersAdded & 0, imp.ImportSummary)
         Assert.Contains(ResStrings.MeasurementsAdded & 0, imp.ImportSummary)
@@ -136,16 +139,18 @@ Public Class ImportExportTests
         File.WriteAllLines(text, {"PublicUserID" & vbTab & "NameFirst" & vbTab & "NameLast" & vbTab & "UserClassID",
                                   "T1" & vbTab & "Bob" & vbTab & "Day" & vbTab & "Green",
                                   "T2" & vbTab & "Cy" & vbTab & "Eve" & vbTab & "Green",
-                                  "T3" & vbTab & "" & vbTab & "Nameless" & vbTab & "Green"})
+                                  "T3" & vbTab & "" & vbTab & "Nameless" & vbTab & "Green",
+                                  "T4" & vbTab & "Dan" & vbTab & "Fox"})
 
         Dim imp = Import(text)
-        Assert.Contains(ResStrings.UsersAdded & 2, imp.ImportSummary)
+        Assert.Contains(ResStrings.UsersAdded & 3, imp.ImportSummary)
         Assert.Contains(ResStrings.UserErrors & 1, imp.ImportSummary)
         Assert.Contains(ResStrings.Row & "3: " & ResStrings.Missing & ID_CALLED & ResStrings.OrName, File.ReadAllText(imp.LastLogFilename))
         Dim green = Sql(Master, "SELECT ClassID FROM Classes WHERE ClassName='Green'")
         Assert.Equal(1, green.Rows.Count)
-        Dim users = Sql(Master, "SELECT PublicUserID,NameFirst,UserClassID FROM Users ORDER BY PublicUserID")
+        Dim users = Sql(Master, "SELECT PublicUserID,NameFirst,UserClassID FROM Users WHERE PublicUserID<>'T4' ORDER BY PublicUserID")
         Assert.Equal({"T1:Bob", "T2:Cy"}, users.Rows.Cast(Of DataRow).Select(Function(r) r("PublicUserID") & ":" & r("NameFirst")))
+        Assert.Equal("Fox", Sql(Master, "SELECT NameLast FROM Users WHERE PublicUserID='T4'").Rows(0)(0))
         Assert.All(users.Rows.Cast(Of DataRow), Sub(r) Assert.Equal(CLng(green.Rows(0)(0)), CLng(r("UserClassID"))))
     End Sub
 
@@ -180,6 +185,11 @@ Public Class ImportExportTests
         Assert.StartsWith(" " & gUserFieldInfo("NameFirst") & "," & gUserFieldInfo("NameLast") & ",", lines(0))
         Assert.StartsWith("Ann,Lee,", lines(1))
         Assert.Contains(",70.5,", lines(1))
+        ' A date range ending on the reading's day takes it.
+        Dim fields = "Users:NameFirst,Measurements:Weight"
+        Dim fmt = clsExport.ExportFormat.MeasurementExport Or clsExport.ExportFormat.CommaDelimited
+        Assert.True(New clsExport(fields, #3/1/2024#, #3/1/2024#, "", TLConstants.Units.Kg, fmt).ExportData(gdCurrentUserID, one, False))
+        Assert.Equal({"Ann,70.5,"}, File.ReadAllLines(one))
 
         Dim all = Path.Combine(Dir, "all.txt")
         Assert.True(frmMain.ExportTo(all, True, TLConstants.Units.Kg))
@@ -197,6 +207,10 @@ Public Class ImportExportTests
         Dim file = Path.Combine(Dir, "empty.csv")
         Assert.False(frmMain.ExportTo(file, False, TLConstants.Units.Kg))
         Assert.False(IO.File.Exists(file))
+        ' Appending nothing to an earlier export keeps that export.
+        IO.File.WriteAllText(file, "earlier" & vbCrLf)
+        Assert.False(New clsExport("Users:NameFirst,Measurements:Weight", theFormat:=clsExport.ExportFormat.MeasurementExport).ExportData(gdCurrentUserID, file, True))
+        Assert.Equal("earlier", IO.File.ReadLines(file).First())
     End Sub
 
 End Class

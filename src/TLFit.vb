@@ -240,7 +240,7 @@ Module TLFit
             If Len(theLine) > 0 Then
                 ' Only record code 1 lines are filled. For any other line, or when the date or
                 ' weight is missing, the function returns False and the row is left untouched.
-                If CInt(TLMain.GetStringField(theLine, 0, ";")) = 1 Then
+                If CInt(TLMain.GetStringField(theLine, 0, ";")) = TLConstants.FitRecordTypes.Scale Then
                     'Date in theLine is always a long seconds since Dec 31, 1989
                     theDateTime = TLMain.GetStringField(theLine, 1, ";")
                     If Len(theDateTime) > 0 Then
@@ -250,8 +250,7 @@ Module TLFit
                             lineFieldValue = TLMain.GetStringField(theLine, 2, ";")
                             If Len(lineFieldValue) > 0 Then
                                 aBindingSource.Current("MeasDateTime") = CDate(theDateTime)
-                                ' The constant's value "Weight" is used here as the column name.
-                                aBindingSource.Current(FIT_WEIGHT_FOLDER) = CSng(lineFieldValue)
+                                aBindingSource.Current("Weight") = CSng(lineFieldValue)
                                 lineFieldValue = TLMain.GetStringField(theLine, 8, ";")
                                 ' Optional fields that are empty keep whatever value the current
                                 ' row already had.
@@ -430,7 +429,7 @@ Module TLFit
             If My.Computer.FileSystem.DirectoryExists(topPath) Then
                 myConn = TLDatabase.NewConnection(databaseFilename)
                 myConn.Open()
-                sqlBase = "SELECT UserID,NameFirst,NameMiddle,NameLast,FITWatchID,WatchName FROM Users WHERE Status=" & CStr(1)
+                sqlBase = "SELECT UserID,NameFirst,NameMiddle,NameLast,FITWatchID,WatchName FROM Users WHERE Status=" & TLUserStatus.Active
                 sqlBase &= "AND FITWatchID="
                 ' One command is reused for every device. Its text and parameter are reset on each
                 ' pass.
@@ -643,7 +642,7 @@ Module TLFit
                         ' The summary comes from the last CSV line, and only when it is a code 2
                         ' record. Fields are 1 name, 4 age, 3 gender and 5 height, joined as
                         ' "<name>, <age> yr old <gender> <height> tall".
-                        If CInt(TLMain.GetStringField(presentLine, 0, ";")) = 2 Then
+                        If CInt(TLMain.GetStringField(presentLine, 0, ";")) = TLConstants.FitRecordTypes.Profile Then
                             aNote = TLMain.GetStringField(presentLine, 1, ";")
                             If Len(aNote) > 0 Then
                                 Result = aNote & ", "
@@ -777,7 +776,7 @@ Module TLFit
 
         ' Returns "<local date> - <weight> <unit>", for example "... - 72.5 kg" with weight shown
         ' to one decimal. There is no Catch, so a bad number throws to the caller.
-        If Len(theLine) > 0 AndAlso CInt(TLMain.GetStringField(theLine, 0, ";")) = 1 Then
+        If Len(theLine) > 0 AndAlso CInt(TLMain.GetStringField(theLine, 0, ";")) = TLConstants.FitRecordTypes.Scale Then
             'Date in theLine is always a long seconds since Dec 31, 1989
             lineFieldValue = TLMain.GetStringField(theLine, 1, ";")
             If Len(lineFieldValue) > 0 Then

@@ -108,8 +108,9 @@ Public Module TLMain
     End Function
 
     Private Sub AddField(ByVal d As Dictionary(Of String, clsMeasurementInfo), ByVal col As String, ByVal nm As String, ByVal un As String, ByVal fmt As String,
-                         Optional ByVal fl As clsMeasurementInfo.MeasurementInfoFlags = 0, Optional ByVal aMin As Single = -1, Optional ByVal aMax As Single = -1)
-        d.Add(col, New clsMeasurementInfo(nm, un, nm, un, fmt, "", fl, -1, -1, aMin, aMax))
+                         Optional ByVal fl As clsMeasurementInfo.MeasurementInfoFlags = 0, Optional ByVal aMin As Single = clsMeasurementInfo.ANALYSIS_INVALID,
+                         Optional ByVal aMax As Single = clsMeasurementInfo.ANALYSIS_INVALID)
+        d.Add(col, New clsMeasurementInfo(nm, un, nm, un, fmt, "", fl, clsMeasurementInfo.ANALYSIS_INVALID, clsMeasurementInfo.ANALYSIS_INVALID, aMin, aMax))
     End Sub
 
     ''' <summary>

@@ -351,7 +351,7 @@ Public Class clsAnalysis
                     locPane.XAxis.Scale.SetupScaleData(locPane, locPane.XAxis)
 
                     'next draw goal
-                    If gMeasurementFieldInfo(fld).Goal <> -1 Then
+                    If gMeasurementFieldInfo(fld).Goal <> clsMeasurementInfo.ANALYSIS_INVALID Then
                         goal = gMeasurementFieldInfo(fld).Goal
                         If UCase(gMeasurementFieldInfo(fld).Units) = "KG" AndAlso showUnits <> TLConstants.Units.Kg Then
                             goal = goal * 2.20462
@@ -423,7 +423,7 @@ Public Class clsAnalysis
                     ' differ from -1. Otherwise the axis is 0 to 100.
                     If locPane.Tag = fld Then
                         'get fixed axis settings for this parameter
-                        If (gMeasurementFieldInfo(fld).DefaultAnalysisMin <> -1) And gMeasurementFieldInfo(fld).DefaultAnalysisMax <> -1 Then
+                        If (gMeasurementFieldInfo(fld).DefaultAnalysisMin <> clsMeasurementInfo.ANALYSIS_INVALID) And gMeasurementFieldInfo(fld).DefaultAnalysisMax <> clsMeasurementInfo.ANALYSIS_INVALID Then
                             lowScale = gMeasurementFieldInfo(fld).DefaultAnalysisMin : upScale = gMeasurementFieldInfo(fld).DefaultAnalysisMax
                         Else
                             lowScale = 0 : upScale = 100

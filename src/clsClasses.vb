@@ -113,7 +113,7 @@ Public Class clsClasses
         End If
         ' IDs of 10 or more are added regardless of status, so the current record stays in the
         ' list. Lower IDs are never added.
-        If includeID >= 10 Then
+        If includeID >= SpecialClassID.MinValid Then
             w1 = w1 & " OR (ClassID=" & includeID & ")"
         End If
 
@@ -199,7 +199,7 @@ Public Class clsClasses
         Try
             Dim pos As Long
             ' IDs below 10 are never searched, and the position does not move.
-            If theID >= 10 Then
+            If theID >= SpecialClassID.MinValid Then
                 pos = BindingSource.Find("ClassID", theID)
             Else
                 pos = -1

@@ -181,7 +181,7 @@ Public Class clsExport
                                 theMeasurements = New clsMeasurements
                                 theMeasurements.InitMeasurementsDataset("")
                                 haveMeas = False
-                                If theMeasurements.RefreshMeasurementsDataset(CType(-1, TLConstants.MeasurementSource),
+                                If theMeasurements.RefreshMeasurementsDataset(TLConstants.MeasurementSource.All,
                                                                  theSQL,
                                                                  dateRangeSQL,
                                                                  False,

@@ -307,7 +307,7 @@ Public Class clsImport
                         newID = CreateNewClass(DestinationFilename)
                         ' Only an ID of 10 or more counts as a created class. Otherwise an error
                         ' is logged and no mapping is added for that class.
-                        If newID >= 10 Then
+                        If newID >= SpecialClassID.MinValid Then
                             dsClasses.RefreshClassesDataset(newID, False, " AND ClassID=" & newID)
                             For Each column In CType(impClasses.BindingSource.Current, DataRowView).Row.Table.Columns
                                 If column.ColumnName <> "ClassID" Then
@@ -450,7 +450,7 @@ Public Class clsImport
                     dsUsers.RefreshUsersDataset(0, "", "AND PublicUserID='" + publicID.Replace("'", "''") + "'", True, False)
                     If dsUsers.BindingSource.Count = 0 Then
                         ' create a new user 
-                        newID = CreateNewUser(1, DestinationFilename)
+                        newID = CreateNewUser(TLUserStatus.Active, DestinationFilename)
                         If newID > 0 Then
                             dsUsers.RefreshUsersDataset(newID, "", "", False, False)
                             addUsers = addUsers + 1
@@ -610,7 +610,7 @@ Public Class clsImport
                                             Else
                                                 ' class does not exist insert it
                                                 newID = CreateNewClass(DestinationFilename)
-                                                If newID >= 10 Then
+                                                If newID >= SpecialClassID.MinValid Then
                                                     dsClasses.RefreshClassesDataset(newID, False, " AND ClassID=" & newID)
                                                     dsClasses.BindingSource.Current.item("ClassName") = trimString
                                                     dsClasses.Update()
@@ -1020,9 +1020,9 @@ Public Class clsImport
             ElseIf theField = "Gender" Then
                 ' Anything not starting with F, including blank text, maps to 1.
                 If UCase(Microsoft.VisualBasic.Strings.Left(theValue, 1)) = "F" Then
-                    resValue = CByte(0)
+                    resValue = CByte(TLConstants.Gender.Female)
                 Else
-                    resValue = CByte(1)
+                    resValue = CByte(TLConstants.Gender.Male)
                 End If
 
             ElseIf theField = "Grade" Then
@@ -1115,10 +1115,10 @@ Public Class clsImport
             ElseIf theField = "Units" Then
                 impString = UCase(Microsoft.VisualBasic.Strings.Left(theValue, 1))
                 If impString = "K" Or impString = "M" Then
-                    resValue = CByte(1)
+                    resValue = CByte(TLConstants.Units.Kg)
                 Else
                     If impString = "L" Or impString = "E" Then
-                        resValue = CByte(0)
+                        resValue = CByte(TLConstants.Units.Lbs)
                     End If
                 End If
 
@@ -1170,10 +1170,10 @@ Public Class clsImport
             ElseIf theField = "Status" Then
                 impString = UCase(Microsoft.VisualBasic.Strings.Left(theValue, 1))
                 If impString = "I" Then
-                    resValue = CByte(2)
+                    resValue = CByte(TLUserStatus.Inactive)
                 Else
                     If impString = "A" Then
-                        resValue = CByte(1)
+                        resValue = CByte(TLUserStatus.Active)
                     End If
                 End If
             Else

@@ -195,7 +195,7 @@ Public Class frmMain
 
     Private Sub NewUser()
         SaveUsers()
-        Dim newID As Long = CreateNewUser(1)
+        Dim newID As Long = CreateNewUser(TLUserStatus.Active)
         If newID > 0 Then
             gridUsers.DataSource = Nothing
             Users.RefreshUsersDataset(0, "", "", False, True)

@@ -65,7 +65,7 @@ Module TLFit
         Dim FITPath As String = ""
         Dim nwFile As FileInfo
         Dim Code As String
-        Dim readWeight As String
+        Dim readDateTime As String
         Dim presentDateTime As Date = "1/1/1990"
         Dim presentWeightDate As Date = "1/1/1990"
         Dim numberLines As Integer = 0
@@ -121,11 +121,11 @@ Module TLFit
                                 ' non-numeric field throws, and the Catch ends the whole import
                                 ' with 0.
                                 If CInt(Code) = recordType Then
-                                    readWeight = TLMain.GetStringField(aCSVLine, 1, ";")
-                                    If Len(readWeight) > 0 Then
-                                        readWeight = FITConvertTimestamp(CLng(readWeight))
-                                        If Len(readWeight) > 0 Then
-                                            presentDateTime = CDate(readWeight)
+                                    readDateTime = TLMain.GetStringField(aCSVLine, 1, ";")
+                                    If Len(readDateTime) > 0 Then
+                                        readDateTime = FITConvertTimestamp(CLng(readDateTime))
+                                        If Len(readDateTime) > 0 Then
+                                            presentDateTime = CDate(readDateTime)
                                             'Get all records not processed before.
                                             If presentDateTime > lastImportDate Then
                                                 ' Only Scale records can yield a line. For any other
@@ -318,20 +318,20 @@ Module TLFit
     'True if any watch in gfWatches has no user assigned
     Public Function FITAvailableWatches() As Boolean
 
-        Dim vFindCores As Boolean = False
-        Dim gWatch As clsWatch
+        Dim found As Boolean = False
+        Dim aWatch As clsWatch
 
         If gfWatches.Count > 0 Then
             For Each kvp As KeyValuePair(Of String, clsWatch) In gfWatches
-                gWatch = kvp.Value
-                If gWatch.UserID < 0 Then
-                    vFindCores = True
+                aWatch = kvp.Value
+                If aWatch.UserID < 0 Then
+                    found = True
                     Exit For
                 End If
             Next
         End If
 
-        Return vFindCores
+        Return found
     End Function
 
     '-------- INTERNAL ----------------------------------------
@@ -493,15 +493,9 @@ Module TLFit
         ' Read the GarminDevice.XML for the display name.
         Dim Result As String = serNum
         Dim aFilename As String
-        Dim gFile As Xml.XmlDocument
-        Dim gData As Xml.XmlNodeList
+        Dim xmlFile As Xml.XmlDocument
+        Dim xmlNodes As Xml.XmlNodeList
         Dim i As Integer
-        Dim gFile2 As Xml.XmlDocument
-        Dim gData2 As Xml.XmlNodeList
-        Dim i2 As Integer
-        Dim gFile3 As Xml.XmlDocument
-        Dim gData3 As Xml.XmlNodeList
-        Dim i3 As Integer
 
         Try
             If InStr(theDevPath, "Sync", CompareMethod.Binary) > 0 Then
@@ -515,13 +509,13 @@ Module TLFit
                     Return Result
                 End If
 
-                gFile3 = New Xml.XmlDocument()
-                gFile3.Load(aFilename)
-                gData3 = gFile3.GetElementsByTagName(FIT_GE_DESCRIPTION_NAME_TAG)
-                For i3 = 0 To gData3.Count - 1
+                xmlFile = New Xml.XmlDocument()
+                xmlFile.Load(aFilename)
+                xmlNodes = xmlFile.GetElementsByTagName(FIT_GE_DESCRIPTION_NAME_TAG)
+                For i = 0 To xmlNodes.Count - 1
                     ' If several elements match, the last one wins. A missing file or element
                     ' leaves the serial number as the name.
-                    Result = gData3(i3).InnerText
+                    Result = xmlNodes(i).InnerText
                 Next
 
             ElseIf InStr(theDevPath, "CoreService", CompareMethod.Binary) > 0 Then
@@ -533,21 +527,21 @@ Module TLFit
                     Return Result
                 End If
 
-                gFile2 = New Xml.XmlDocument()
-                gFile2.Load(aFilename)
-                gData2 = gFile2.GetElementsByTagName(FIT_GE_DESCRIPTION_NAME_TAG)
-                For i2 = 0 To gData2.Count - 1
-                    Result = gData2(i2).InnerText
+                xmlFile = New Xml.XmlDocument()
+                xmlFile.Load(aFilename)
+                xmlNodes = xmlFile.GetElementsByTagName(FIT_GE_DESCRIPTION_NAME_TAG)
+                For i = 0 To xmlNodes.Count - 1
+                    Result = xmlNodes(i).InnerText
                 Next
 
             Else
                 aFilename = My.Computer.FileSystem.CombinePath(theDevPath, FIT_DEVICE_XML)
                 If My.Computer.FileSystem.FileExists(aFilename) Then
-                    gFile = New Xml.XmlDocument()
-                    gFile.Load(aFilename)
-                    gData = gFile.GetElementsByTagName(FIT_DISP_NAME_TAG)
-                    For i = 0 To gData.Count - 1
-                        Result = gData(i).InnerText
+                    xmlFile = New Xml.XmlDocument()
+                    xmlFile.Load(aFilename)
+                    xmlNodes = xmlFile.GetElementsByTagName(FIT_DISP_NAME_TAG)
+                    For i = 0 To xmlNodes.Count - 1
+                        Result = xmlNodes(i).InnerText
                     Next
                 End If
             End If
@@ -565,8 +559,8 @@ Module TLFit
         ' Now is returned when the settings file or its tag is missing.
         Dim Result As DateTime = Now
         Dim aFilename As String
-        Dim gFile As Xml.XmlDocument
-        Dim gData As Xml.XmlNodeList
+        Dim xmlFile As Xml.XmlDocument
+        Dim xmlNodes As Xml.XmlNodeList
         Dim i As Integer
         Dim aString As String
 
@@ -574,11 +568,11 @@ Module TLFit
             aFilename = My.Computer.FileSystem.CombinePath(theDevPath, FIT_SETTINGS_XML)
 
             If My.Computer.FileSystem.FileExists(aFilename) Then
-                gFile = New Xml.XmlDocument()
-                gFile.Load(aFilename)
-                gData = gFile.GetElementsByTagName(FIT_LAST_TRANSFER_TAG)
-                For i = 0 To gData.Count - 1
-                    aString = gData(i).InnerXml
+                xmlFile = New Xml.XmlDocument()
+                xmlFile.Load(aFilename)
+                xmlNodes = xmlFile.GetElementsByTagName(FIT_LAST_TRANSFER_TAG)
+                For i = 0 To xmlNodes.Count - 1
+                    aString = xmlNodes(i).InnerXml
                     ' CDate follows the current culture. If it fails, the value parsed before the
                     ' failure is kept, or Now if there was none.
                     Result = CDate(aString)

@@ -141,7 +141,7 @@ Partial Module TLHealthVault
         Dim rtnValue As TLConstants.HealthVaultResult = TLConstants.HealthVaultResult.UnknownError
         Dim appConnection As ApplicationConnection
         Dim itemResults As HealthRecordItemCollection
-        Dim healthReocrdSearcher As HealthRecordSearcher
+        Dim healthRecordSearcher As HealthRecordSearcher
 
         Try
             healthClientApp = Microsoft.Health.HealthClientApplication.Create(theApp, New Guid(MASTER_APP_ID), New Uri(SHELL_URL), New Uri(PLATFORM_URL))
@@ -151,11 +151,11 @@ Partial Module TLHealthVault
 
                 recordAccessor = New HealthRecordAccessor(appConnection, theRecord)
 
-                healthReocrdSearcher = recordAccessor.CreateSearcher()
-                healthReocrdSearcher.Filters.Add(New HealthRecordFilter(Microsoft.Health.ItemTypes.BasicV2.TypeId))
+                healthRecordSearcher = recordAccessor.CreateSearcher()
+                healthRecordSearcher.Filters.Add(New HealthRecordFilter(Microsoft.Health.ItemTypes.BasicV2.TypeId))
                 ' GetMatchingItems returns one collection per filter, and index 0 holds the result
                 ' of the single BasicV2 filter added above.
-                itemResults = healthReocrdSearcher.GetMatchingItems()(0)
+                itemResults = healthRecordSearcher.GetMatchingItems()(0)
 
                 ' A reachable record with no BasicV2 item leaves rtnValue at UnknownError.
                 ' CheckUserProvisionHealthVault then moves on to ghvAppId, and
@@ -290,14 +290,14 @@ Partial Module TLHealthVault
         Dim myUnits As String
         Dim appInfo As ApplicationInfo
         Dim appConnection As ApplicationConnection
-        Dim healthReocrdSearcher As HealthRecordSearcher
+        Dim healthRecordSearcher As HealthRecordSearcher
         Dim myCodable As CodableValue
         Dim myDisplayValue As DisplayValue
         Dim vocab As Vocabulary
         Dim vocabItem As VocabularyItem
-        Dim myBodyComposition As BodyCompositionValue
+        Dim myBodyCompositionValue As BodyCompositionValue
         Dim myApproximateDateTime As ApproximateDateTime
-        Dim myBodyCompsition As BodyComposition
+        Dim myBodyComposition As BodyComposition
 
         Try
             If Not IsDBNull(measBindingSource.Current("Weight")) Then
@@ -324,14 +324,14 @@ Partial Module TLHealthVault
                                     appConnection = healthClientApp.CreateAuthorizedConnection(ghvLastPerson)
 
                                     recordAccessor = New HealthRecordAccessor(appConnection, ghvLastRecord)
-                                    healthReocrdSearcher = recordAccessor.CreateSearcher()
-                                    healthReocrdSearcher.Filters.Add(New HealthRecordFilter(Microsoft.Health.ItemTypes.BasicV2.TypeId))
-                                    itemResults = healthReocrdSearcher.GetMatchingItems()(0)
+                                    healthRecordSearcher = recordAccessor.CreateSearcher()
+                                    healthRecordSearcher.Filters.Add(New HealthRecordFilter(Microsoft.Health.ItemTypes.BasicV2.TypeId))
+                                    itemResults = healthRecordSearcher.GetMatchingItems()(0)
                                 Else
                                     healthClientApp.Dispose()
                                     healthClientApp = Nothing
                                     itemResults = Nothing
-                                    healthReocrdSearcher = Nothing
+                                    healthRecordSearcher = Nothing
                                     recordAccessor = Nothing
                                     appConnection = Nothing
 
@@ -345,7 +345,7 @@ Partial Module TLHealthVault
                                     healthClientApp = Nothing
                                 End If
                                 itemResults = Nothing
-                                healthReocrdSearcher = Nothing
+                                healthRecordSearcher = Nothing
                                 recordAccessor = Nothing
                                 appConnection = Nothing
                             End Try
@@ -362,9 +362,9 @@ Partial Module TLHealthVault
                                 appConnection = healthClientApp.CreateAuthorizedConnection(ghvLastPerson)
 
                                 recordAccessor = New HealthRecordAccessor(appConnection, ghvLastRecord)
-                                healthReocrdSearcher = recordAccessor.CreateSearcher()
-                                healthReocrdSearcher.Filters.Add(New HealthRecordFilter(Microsoft.Health.ItemTypes.BasicV2.TypeId))
-                                itemResults = healthReocrdSearcher.GetMatchingItems()(0)
+                                healthRecordSearcher = recordAccessor.CreateSearcher()
+                                healthRecordSearcher.Filters.Add(New HealthRecordFilter(Microsoft.Health.ItemTypes.BasicV2.TypeId))
+                                itemResults = healthRecordSearcher.GetMatchingItems()(0)
                             End If
 
                         End If
@@ -431,17 +431,17 @@ Partial Module TLHealthVault
                                     myDisplayValue = New DisplayValue(myString, myUnits)
                                     myWeightValue = New WeightValue(myStringHV, myDisplayValue)
 
-                                    myBodyComposition = New BodyCompositionValue
-                                    myBodyComposition.MassValue = myWeightValue
+                                    myBodyCompositionValue = New BodyCompositionValue
+                                    myBodyCompositionValue.MassValue = myWeightValue
 
                                     ' Body composition items carry an ApproximateDateTime, while
                                     ' the weight item above uses HealthServiceDateTime. Both come
                                     ' from the same measDate.
                                     myApproximateDateTime = New ApproximateDateTime(measDate)
 
-                                    myBodyCompsition = New BodyComposition(myApproximateDateTime, myCodable, myBodyComposition)
+                                    myBodyComposition = New BodyComposition(myApproximateDateTime, myCodable, myBodyCompositionValue)
 
-                                    recordAccessor.NewItem(myBodyCompsition)
+                                    recordAccessor.NewItem(myBodyComposition)
                                 End If
 
 
@@ -463,14 +463,14 @@ Partial Module TLHealthVault
                                     myDisplayValue = New DisplayValue(myString, myUnits)
                                     myWeightValue = New WeightValue(myStringHV, myDisplayValue)
 
-                                    myBodyComposition = New BodyCompositionValue
-                                    myBodyComposition.MassValue = myWeightValue
+                                    myBodyCompositionValue = New BodyCompositionValue
+                                    myBodyCompositionValue.MassValue = myWeightValue
 
                                     myApproximateDateTime = New ApproximateDateTime(measDate)
 
-                                    myBodyCompsition = New BodyComposition(myApproximateDateTime, myCodable, myBodyComposition)
+                                    myBodyComposition = New BodyComposition(myApproximateDateTime, myCodable, myBodyCompositionValue)
 
-                                    recordAccessor.NewItem(myBodyCompsition)
+                                    recordAccessor.NewItem(myBodyComposition)
                                 End If
 
                                 ' get the VocabularyItem "fat-percent"
@@ -480,15 +480,15 @@ Partial Module TLHealthVault
 
                                     myCodable = New CodableValue(vocabItem.DisplayText, vocabItem.Value, vocabItem.VocabularyName, vocabItem.Family, vocabItem.Version)
 
-                                    myBodyComposition = New BodyCompositionValue
+                                    myBodyCompositionValue = New BodyCompositionValue
                                     ' The record stores percentages as fractions, so the shown
                                     ' percent is divided by 100 and rounded to three places. For
                                     ' example, 23.47 becomes 0.2347 and is sent as 0.235.
-                                    myBodyComposition.PercentValue = Math.Round(measBindingSource.Current(fieldName) / 100, 3)
+                                    myBodyCompositionValue.PercentValue = Math.Round(measBindingSource.Current(fieldName) / 100, 3)
 
-                                    myBodyCompsition = New BodyComposition(New ApproximateDateTime(measDate), myCodable, myBodyComposition)
+                                    myBodyComposition = New BodyComposition(New ApproximateDateTime(measDate), myCodable, myBodyCompositionValue)
 
-                                    recordAccessor.NewItem(myBodyCompsition)
+                                    recordAccessor.NewItem(myBodyComposition)
                                 End If
 
                                 ' get the VocabularyItem "water-mass"
@@ -509,14 +509,14 @@ Partial Module TLHealthVault
                                     myDisplayValue = New DisplayValue(myString, myUnits)
                                     myWeightValue = New WeightValue(myStringHV, myDisplayValue)
 
-                                    myBodyComposition = New BodyCompositionValue
-                                    myBodyComposition.MassValue = myWeightValue
+                                    myBodyCompositionValue = New BodyCompositionValue
+                                    myBodyCompositionValue.MassValue = myWeightValue
 
                                     myApproximateDateTime = New ApproximateDateTime(measDate)
 
-                                    myBodyCompsition = New BodyComposition(myApproximateDateTime, myCodable, myBodyComposition)
+                                    myBodyComposition = New BodyComposition(myApproximateDateTime, myCodable, myBodyCompositionValue)
 
-                                    recordAccessor.NewItem(myBodyCompsition)
+                                    recordAccessor.NewItem(myBodyComposition)
                                 End If
 
                                 ' get the VocabularyItem "water-percent"
@@ -525,14 +525,14 @@ Partial Module TLHealthVault
                                     vocabItem = vocab.Item("water-percent")
                                     myCodable = New CodableValue(vocabItem.DisplayText, vocabItem.Value, vocabItem.VocabularyName, vocabItem.Family, vocabItem.Version)
 
-                                    myBodyComposition = New BodyCompositionValue
+                                    myBodyCompositionValue = New BodyCompositionValue
                                     ' This follows the same fraction rule as fat percent, so 55.2
                                     ' is sent as 0.552.
-                                    myBodyComposition.PercentValue = Math.Round(measBindingSource.Current(fieldName) / 100, 3)
+                                    myBodyCompositionValue.PercentValue = Math.Round(measBindingSource.Current(fieldName) / 100, 3)
 
-                                    myBodyCompsition = New BodyComposition(New ApproximateDateTime(measDate), myCodable, myBodyComposition)
+                                    myBodyComposition = New BodyComposition(New ApproximateDateTime(measDate), myCodable, myBodyCompositionValue)
 
-                                    recordAccessor.NewItem(myBodyCompsition)
+                                    recordAccessor.NewItem(myBodyComposition)
                                 End If
 
                                 start = TLMain.GetTickCount

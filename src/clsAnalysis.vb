@@ -631,8 +631,8 @@ Public Class clsAnalysis
         Dim titleSize As Single
         Dim titleBold As Boolean
         Dim titleVisible As Boolean
-        Dim marginHolder As Single
-        Dim windowHeight As Single
+        Dim marginTop As Single
+        Dim marginBottom As Single
         Dim rct As New RectangleF
 
         g = GraphControl.CreateGraphics
@@ -642,8 +642,8 @@ Public Class clsAnalysis
 
         ' Both master margins are saved here and restored after drawing, because minMargins
         ' overwrites them.
-        marginHolder = GraphControl.MasterPane.Margin.Top
-        windowHeight = GraphControl.MasterPane.Margin.Bottom
+        marginTop = GraphControl.MasterPane.Margin.Top
+        marginBottom = GraphControl.MasterPane.Margin.Bottom
 
         If minMargins Then
             'use this until merge with main lite version
@@ -684,8 +684,8 @@ Public Class clsAnalysis
         Next locPane
 
         'put margin back
-        GraphControl.MasterPane.Margin.Top = marginHolder
-        GraphControl.MasterPane.Margin.Bottom = windowHeight
+        GraphControl.MasterPane.Margin.Top = marginTop
+        GraphControl.MasterPane.Margin.Bottom = marginBottom
 
         'set the layout back
         GraphControl.MasterPane.SetLayout(g, locPaneLayout)

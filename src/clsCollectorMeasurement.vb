@@ -258,10 +258,10 @@ Public Class clsCollectorMeasurement
 
         Dim [Index] As Integer
         Dim [locValue] As Long
-        Dim [Temp] As String
-        Dim [locYear] As Integer
-        Dim [locMonth] As Integer
-        Dim [locDay] As Integer
+        Dim [locTime] As String
+        Dim [locHour] As Integer
+        Dim [locMinute] As Integer
+        Dim [locSecond] As Integer
         Dim [i] As Integer
 
         Try
@@ -442,26 +442,26 @@ Public Class clsCollectorMeasurement
 
                             ' The 16-bit word is first split as 5, 6 and 5 bits, with the last
                             ' part doubled. Example: &H546B gives 10, 35 and 11 * 2 = 22.
-                            locYear = (([locValue] And &HF800) \ 2048)
-                            locMonth = (([locValue] And &H7E0) \ 32)
-                            locDay = (([locValue] And &H1F) * 2)
+                            locHour = (([locValue] And &HF800) \ 2048)
+                            locMinute = (([locValue] And &H7E0) \ 32)
+                            locSecond = (([locValue] And &H1F) * 2)
                             ' If a part is out of range (first above 23, the others above 59), the
                             ' word is re-split as 4, 6 and 6 bits, none doubled. A low 5-bit value
                             ' of 30 or 31 doubles to 60 or 62 and so always takes this path.
-                            If ((locYear > 23) Or (locMonth > 59) Or (locDay > 59)) Then
-                                locYear = (([locValue] And &HF000) \ 4096)
-                                locMonth = (([locValue] And &HFC0) \ 64)
-                                locDay = ([locValue] And &H3F)
+                            If ((locHour > 23) Or (locMinute > 59) Or (locSecond > 59)) Then
+                                locHour = (([locValue] And &HF000) \ 4096)
+                                locMinute = (([locValue] And &HFC0) \ 64)
+                                locSecond = ([locValue] And &H3F)
                             End If
 
                             ' The leading space separates this text from the date it is appended
                             ' to below. The result looks like " 10:35:22".
-                            [Temp] = " " & locYear & ":" & locMonth & ":" & locDay
+                            [locTime] = " " & locHour & ":" & locMinute & ":" & locSecond
 
                             [locValue] = RawData(12)
                             [locValue] = [locValue] + RawData(13) * 256
                             'UPGRADE_WARNING: Couldn't resolve default property of object MeasurementDate. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-                            MeasurementDate = MonthName((([locValue] And &HFF00) \ 256)) & " " & ([locValue] And &HFF) & "," & (RawData(14) + 2000) & [Temp]
+                            MeasurementDate = MonthName((([locValue] And &HFF00) \ 256)) & " " & ([locValue] And &HFF) & "," & (RawData(14) + 2000) & [locTime]
                             'UPGRADE_WARNING: Couldn't resolve default property of object MeasurementDate. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
                             Timestamp = Timestamp + MeasurementDate.DayOfYear * 65636
                         End If

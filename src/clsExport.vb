@@ -89,7 +89,7 @@ Public Class clsExport
         Dim recordNum, j As Int64
         Dim thisLine As String
         Dim ok As Boolean
-        Dim theHeight As Single
+        Dim distanceFactor As Single
         Dim sField() As String
         Dim noPasswordFields As String
         Dim noPassFields() As String
@@ -127,9 +127,9 @@ Public Class clsExport
                     delimiter = vbTab
                 End If
                 If Units = TLConstants.Units.Kg Then
-                    theHeight = 1.0
+                    distanceFactor = 1.0
                 Else
-                    theHeight = 0.621373
+                    distanceFactor = 0.621373
                 End If
                 theUnitString = UnitStringWeight(Units)
                 distUnitString = UnitStringDistance(Units)
@@ -202,7 +202,7 @@ Public Class clsExport
                                                         If UCase(gMeasurementFieldInfo.Item(fieldName).Units) = "KG" Then
                                                             thisLine = thisLine & WeightString(theMeasurements.BindingSource.Current(fieldName), Me.Units, gMeasurementFieldInfo.Item(fieldName).FormatString)
                                                         ElseIf UCase(gMeasurementFieldInfo.Item(fieldName).Units) = "KM" Then
-                                                            thisLine = thisLine & Strings.Format(theMeasurements.BindingSource.Current(fieldName) * theHeight, gMeasurementFieldInfo.Item(fieldName).FormatString)
+                                                            thisLine = thisLine & Strings.Format(theMeasurements.BindingSource.Current(fieldName) * distanceFactor, gMeasurementFieldInfo.Item(fieldName).FormatString)
                                                         ElseIf UCase(gMeasurementFieldInfo.Item(fieldName).Units) = "C" Then
                                                             ' Temperatures are stored in Celsius and converted
                                                             ' only for non-metric exports.

@@ -1060,13 +1060,13 @@ Public Class clsImport
                     ' "177.84 cm" gives 177.84, rounded to 177.8.
                     resValue = CSng(Math.Round(CSng(Val(theValue)), 1))
                 Else
-                    ' The scan collects digits and the culture's decimal separator into iffn. At
-                    ' the first other character after iffn has digits, i records that position and
+                    ' The scan collects digits and the culture's decimal separator into feet. At
+                    ' the first other character after feet has digits, i records that position and
                     ' collection switches to inch. The first other character after inch has digits
-                    ' ends the loop. Text with no digits leaves iffn empty, CSng then throws, and
+                    ' ends the loop. Text with no digits leaves feet empty, CSng then throws, and
                     ' the result is Nothing.
                     curPos = 1
-                    Dim iffn As String = ""
+                    Dim feet As String = ""
                     Dim inch As String = ""
 
                     Do
@@ -1076,9 +1076,9 @@ Public Class clsImport
                         ' ignored.
                         If (i = 0) Then
                             If IsNumeric(impString) Or impString = Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator Then
-                                iffn = iffn + impString
+                                feet = feet + impString
                             Else
-                                If iffn.Length > 0 Then
+                                If feet.Length > 0 Then
                                     i = curPos
                                 End If
                             End If
@@ -1096,12 +1096,12 @@ Public Class clsImport
                     Loop While curPos <= theValue.Length
                     If inch.Length > 0 Then
                         ' Feet and inches become centimetres; dividing by 0.393701 (inches per
-                        ' centimetre) converts. Example: "5'10"" gives iffn "5" and inch "10", so
+                        ' centimetre) converts. Example: "5'10"" gives feet "5" and inch "10", so
                         ' (5*12+10)/0.393701 ≈ 177.8 cm. A bare "70" has no inch part, is read as
                         ' inches and also gives ≈ 177.8 cm.
-                        resValue = CSng((CSng(iffn) * 12 + CSng(inch)) / 0.393701)
+                        resValue = CSng((CSng(feet) * 12 + CSng(inch)) / 0.393701)
                     Else
-                        resValue = CSng(CSng(iffn) / 0.393701)
+                        resValue = CSng(CSng(feet) / 0.393701)
                     End If
 
                 End If

@@ -59,7 +59,6 @@ Module TLFit
         ' Loop through the FIT files from the Watch path, get all new records, return one big fat csv file of results
         ' Returns Count of New Records
 
-        Dim FITFilename As String = ""
         Dim aMeasLine As String = ""
         Dim Result As Integer = 0
         Dim FITPath As String = ""
@@ -67,7 +66,6 @@ Module TLFit
         Dim Code As String
         Dim readDateTime As String
         Dim presentDateTime As Date = "1/1/1990"
-        Dim presentWeightDate As Date = "1/1/1990"
         Dim numberLines As Integer = 0
         Dim newFilename As String
         Dim CSVFilename As String
@@ -139,7 +137,6 @@ Module TLFit
                                                 If Len(aMeasLine) > 0 Then
                                                     WriteStream.WriteLine(aCSVLine)
                                                     numberLines += 1
-                                                    presentWeightDate = presentDateTime
                                                 End If
                                             End If
                                         End If
@@ -192,7 +189,6 @@ Module TLFit
     Public Function FITNewRecordsPresent(ByVal theWatch As clsWatch, ByRef lastImportDate As Date, ByRef lastImportFile As String) As Boolean
 
 
-        Dim FITFilename As String = ""
         Dim nwFile As FileInfo
         Dim Result As Boolean = False
         Dim FITPath As String = ""
@@ -591,7 +587,6 @@ Module TLFit
     'Returns name, age, gender and height from the newest profile file of the device
     Private Function FITGetProfileSummary(ByVal theDevPath As String, ByVal theUnits As TLConstants.Units) As String
         Dim Result As String = ""
-        Dim FITFilename As String = ""
         Dim profileFilename As String = ""
         Dim profilePath As String
         Dim aNote As String

@@ -284,7 +284,6 @@ Partial Module TLHealthVault
         Dim rtnBool As Boolean = False
         Dim measDate As DateTime
         Dim fieldName As String
-        Dim start As Long
         Dim myStringHV As String
         Dim myString As String
         Dim myUnits As String
@@ -305,11 +304,7 @@ Partial Module TLHealthVault
 
                     measDate = measBindingSource.Current("MeasDateTime")
 
-                    start = TLMain.GetTickCount
-
                     If GetUserHealthVaultInfo(theUserID) = True Then
-                        start = TLMain.GetTickCount
-
                         healthClientApp = Nothing
                         ' The user's stored app id is tried first when it differs from ghvAppId. A
                         ' network failure is rethrown to the outer handler. Any other failure, or
@@ -318,7 +313,6 @@ Partial Module TLHealthVault
                         If ghvAppId <> ghvLastApp Then
                             Try
                                 healthClientApp = Microsoft.Health.HealthClientApplication.Create(ghvLastApp, New Guid(MASTER_APP_ID), New Uri(SHELL_URL), New Uri(PLATFORM_URL))
-                                Dim nothing2 As Guid = ghvLastApp
                                 appInfo = healthClientApp.GetApplicationInfo()
                                 If appInfo IsNot Nothing Then
                                     appConnection = healthClientApp.CreateAuthorizedConnection(ghvLastPerson)
@@ -356,7 +350,6 @@ Partial Module TLHealthVault
                         ' stays Nothing and the not-linked message below is shown.
                         If healthClientApp Is Nothing Then
                             healthClientApp = Microsoft.Health.HealthClientApplication.Create(ghvAppId, New Guid(MASTER_APP_ID), New Uri(SHELL_URL), New Uri(PLATFORM_URL))
-                            Dim notthing As Guid = ghvAppId
                             appInfo = healthClientApp.GetApplicationInfo()
                             If appInfo IsNot Nothing Then
                                 appConnection = healthClientApp.CreateAuthorizedConnection(ghvLastPerson)
@@ -375,8 +368,6 @@ Partial Module TLHealthVault
                         ' message, and the function returns False.
                         If itemResults IsNot Nothing Then
                             If itemResults.Count > 0 Then
-
-                                start = TLMain.GetTickCount
 
                                 fieldName = "Weight"
                                 ' The stored value is always built in kilograms, whatever unit the
@@ -534,8 +525,6 @@ Partial Module TLHealthVault
 
                                     recordAccessor.NewItem(myBodyComposition)
                                 End If
-
-                                start = TLMain.GetTickCount
 
                                 rtnBool = True
                             End If

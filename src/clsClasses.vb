@@ -81,9 +81,7 @@ Public Class clsClasses
             Conn.ConnectionString = "Data Source='" & fileName & "'"
         End If
 
-        Dim retval As Boolean = True
-
-        Return retval
+        Return True
     End Function
 
 

@@ -374,7 +374,6 @@ Public Class clsExport
     ''' measurement columns stay empty and the columns stay aligned.
     ''' </summary>
     Private Function BuildUserRow(ByRef theUsers As clsUsers, ByRef theClasses As clsClasses, ByRef theFields() As String, ByVal theUnits As TLConstants.Units, ByVal delimiter As String, Optional ByVal passwordLimit As Boolean = False, Optional ByVal nopasswordAllowedFields As String = "") As String
-        Const ThisMethod As String = "clsExport.BuildUserRow"
         Dim thisLine As String
         Dim sField, sVal As String
         Dim fieldNameNoMeas As String
@@ -406,7 +405,6 @@ Public Class clsExport
     ''' name, so one bad field blanks a single cell instead of stopping the export.
     ''' </summary>
     Private Function BuildUserField(ByRef theUsers As clsUsers, ByRef theClasses As clsClasses, ByVal aField As String, ByVal theUnits As TLConstants.Units) As String
-        Const ThisMethod As String = "clsExport.BuildUserField"
         Dim ret As String = ""
 
         Try
@@ -486,7 +484,6 @@ Public Class clsExport
     ''' whole export through the caller's Catch.
     ''' </summary>
     Private Function BuildHeaderRow(ByVal theFieldInfo As String, ByVal theUnits As TLConstants.Units, ByVal delimiter As String, ByVal userTableOnly As Boolean) As String
-        Const ThisMethod As String = "clsExport.BuildHeader"
         Dim thisLine As String
         Dim fieldTable, fieldName As String
         Dim theUnitString As String

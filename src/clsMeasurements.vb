@@ -50,7 +50,6 @@ Public Class clsMeasurements
     ''' </summary>
     Public Function InitMeasurementsDataset(Optional ByVal fileName As String = "") As Boolean
         Dim strSQL As String
-        Dim strCon As String
         Dim ok As Boolean = False
 
         If fileName.Length = 0 Then
@@ -59,7 +58,6 @@ Public Class clsMeasurements
             locDatabaseFilename = fileName
         End If
 
-        strCon = "Data Source='" & locDatabaseFilename & "'"
         strSQL = "SELECT * FROM Measurements WHERE Status=" & 0
 
         'Connect to the database
